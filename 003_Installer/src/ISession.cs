@@ -1,0 +1,6 @@
+internal interface ISession
+{
+    bool IsConnected();
+    object GetData();
+    void Close();
+}

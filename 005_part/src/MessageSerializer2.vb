@@ -1,0 +1,35 @@
+Friend NotInheritable Class MessageSerializer2
+    Inherits RecordWriterBase(Of mh)
+
+    Private _parts As FourPartSerializer
+    ''' <summary>
+    ''' Cell layout is the FourPartSerializer cells, then cda, ccz and bcn. For example, 4 parts
+    ''' give size 7 and indices 4, 5, 6.
+    ''' </summary>
+    Private Shared _headerSize As Integer = FourPartSerializer.GetPartCount() + 3
+
+    Friend Sub New()
+        MyBase.New(GetHeaderSize())
+        _parts = New FourPartSerializer()
+    End Sub
+
+    Friend Shared Function GetHeaderSize() As Integer
+        Return _headerSize
+    End Function
+
+    Friend Function Deserialize(ByVal args As Cell()) As mh
+        Return __nc68d2900950309d0bea9db47(args)
+    End Function
+
+    Friend Sub Serialize(ByVal args As mh, ByRef retvals As Cell())
+        WriteFields(args, retvals)
+    End Sub
+
+    Protected Overrides Sub WriteFields(ByVal args As mh, ByRef retvals As Cell())
+        _parts.Serialize(args.bcm(), retvals)
+        retvals(FourPartSerializer.GetPartCount() + 0) = CellConverter.amf(args.cda())
+        ' ToBinary keeps the DateTime Kind along with the ticks, so the value round-trips.
+        retvals(FourPartSerializer.GetPartCount() + 1) = CellConverter.amf(args.ccz().ToBinary())
+        retvals(FourPartSerializer.GetPartCount() + 2) = CellConverter.amf(args.bcn())
+    End Sub
+End Class

@@ -1,0 +1,226 @@
+''' <summary>
+''' Routes incoming requests by their first flag byte to the matching dispatcher method. Every
+''' failure becomes an ErrorReply, tagged with the request state where one is known.
+''' </summary>
+Friend NotInheritable Class ProtocolMessageHandler
+    Inherits TuTNet.MessageHandlerSpecific
+
+    Private _logger As TuTLogger.Logger
+    Private _dispatcher As MessageDispatcher
+
+    Friend Sub New(logger As TuTLogger.Logger, handlerId As Integer, dispatcher As MessageDispatcher)
+        MyBase.New(CByte(64), 1, 1, 1, handlerId, Nothing)
+        ' Exceptions the base reports outside the handlers are only logged.
+        _On_HandleException = New TuTNet.MessageHandlerSpecific.MsgHandler_HandleException(AddressOf OnHandleException)
+        _logger = logger.CreateSubLogger(StringTable.GetString(1223365775), 0)
+        _dispatcher = dispatcher
+    End Sub
+
+    ''' <summary>
+    ''' Errors inside the Try produce an error response instead of propagating: dispatcher errors,
+    ''' unknown flags, and exceptions while parsing or dispatching.
+    ''' </summary>
+    Protected Overrides Function HandleRequest(data As Byte(), sender As String, ByRef stream As TuTNet.Contracts.BaseProtocolStream, ByRef failure As Exception) As TuTNet.ResponseBase
+        Dim dispatchError As Exception = Nothing
+        Dim response As TuTNet.ResponseBase = Nothing
+        Dim request As CommandRequest = Nothing
+        Try
+            request = New CommandRequest(sender, data, stream)
+            ' Only the first flag byte selects the handler. Each offline flag is its online flag
+            ' plus 128: 129 = 1 + 128, 144 = 16 + 128, 145 = 17 + 128, 147 = 19 + 128, 149 = 21 +
+            ' 128.
+            Dim flag As Byte = request.Flags(0)
+            Select Case flag
+                Case 1
+                    ' In every case, a set dispatchError replaces whatever the dispatcher returned
+                    ' with an error reply, so a partial response is discarded. Only one case runs
+                    ' per call, so sharing dispatchError is safe.
+                    response = _dispatcher.HandleLogon(sender, stream, dispatchError)
+                    If dispatchError IsNot Nothing Then
+                        response = BuildErrorResponse(StringTable.GetString(1223366504), dispatchError, ProtocolEvents.State.Logon)
+                    End If
+                Case 129
+                    response = _dispatcher.HandleLogonOffline(sender, stream, dispatchError)
+                    If dispatchError IsNot Nothing Then
+                        response = BuildErrorResponse(StringTable.GetString(1223366485), dispatchError, ProtocolEvents.State.Logon_Offline)
+                    End If
+                Case 10
+                    response = _dispatcher.GetBindingpoints(sender, ProtocolEvents.State.GetBindingpoints, dispatchError)
+                    If dispatchError IsNot Nothing Then
+                        response = BuildErrorResponse(StringTable.GetString(1223366428), dispatchError, ProtocolEvents.State.GetBindingpoints)
+                    End If
+                Case 11
+                    response = _dispatcher.UpdateBindingpoints(sender, ProtocolEvents.State.UpdateBindingpoints, dispatchError)
+                    If dispatchError IsNot Nothing Then
+                        response = BuildErrorResponse(StringTable.GetString(1223366601), dispatchError, ProtocolEvents.State.UpdateBindingpoints)
+                    End If
+                Case 8
+                    response = _dispatcher.GetStatus(sender, dispatchError)
+                    If dispatchError IsNot Nothing Then
+                        response = BuildErrorResponse(StringTable.GetString(1223366580), dispatchError, ProtocolEvents.State.GetStatus)
+                    End If
+                Case 9
+                    response = _dispatcher.GetServices(sender, dispatchError)
+                    If dispatchError IsNot Nothing Then
+                        response = BuildErrorResponse(StringTable.GetString(1223366268), dispatchError, ProtocolEvents.State.GetServices)
+                    End If
+                Case 4
+                    response = _dispatcher.GetLicenses(sender, dispatchError)
+                    If dispatchError IsNot Nothing Then
+                        response = BuildErrorResponse(StringTable.GetString(1223366189), dispatchError, ProtocolEvents.State.GetLicenses)
+                    End If
+                Case 5
+                    response = _dispatcher.ReleaseLicenses(sender, dispatchError)
+                    If dispatchError IsNot Nothing Then
+                        response = BuildErrorResponse(StringTable.GetString(1223366169), dispatchError, ProtocolEvents.State.ReleaseLicenses)
+                    End If
+                Case 16
+                    ' The activation cases share one message text but pass their own state, so
+                    ' each reply still identifies its request.
+                    response = _dispatcher.RequestActivation(sender, ProtocolEvents.State.RequestActivation, dispatchError)
+                    If dispatchError IsNot Nothing Then
+                        response = BuildErrorResponse(StringTable.GetString(1223366342), dispatchError, ProtocolEvents.State.RequestActivation)
+                    End If
+                Case 144
+                    response = _dispatcher.RequestActivationOffline(sender, ProtocolEvents.State.RequestActivation_Offline, dispatchError)
+                    If dispatchError IsNot Nothing Then
+                        response = BuildErrorResponse(StringTable.GetString(1223366342), dispatchError, ProtocolEvents.State.RequestActivation_Offline)
+                    End If
+                Case 17
+                    response = _dispatcher.ConfirmActivation(sender, ProtocolEvents.State.ConfirmActivation, dispatchError)
+                    If dispatchError IsNot Nothing Then
+                        response = BuildErrorResponse(StringTable.GetString(1223366342), dispatchError, ProtocolEvents.State.ConfirmActivation)
+                    End If
+                Case 145
+                    response = _dispatcher.ConfirmActivationOffline(sender, ProtocolEvents.State.ConfirmActivation_Offline, dispatchError)
+                    If dispatchError IsNot Nothing Then
+                        response = BuildErrorResponse(StringTable.GetString(1223366342), dispatchError, ProtocolEvents.State.ConfirmActivation_Offline)
+                    End If
+                Case 18
+                    response = _dispatcher.UpdateActivation(sender, ProtocolEvents.State.UpdateActivation, dispatchError)
+                    If dispatchError IsNot Nothing Then
+                        response = BuildErrorResponse(StringTable.GetString(1223366342), dispatchError, ProtocolEvents.State.UpdateActivation)
+                    End If
+                Case 19
+                    response = _dispatcher.DeleteActivation(sender, ProtocolEvents.State.DeleteActivation, dispatchError)
+                    If dispatchError IsNot Nothing Then
+                        response = BuildErrorResponse(StringTable.GetString(1223366320), dispatchError, ProtocolEvents.State.DeleteActivation)
+                    End If
+                Case 147
+                    response = _dispatcher.DeleteActivationOffline(sender, ProtocolEvents.State.DeleteActivation_Offline, dispatchError)
+                    If dispatchError IsNot Nothing Then
+                        response = BuildErrorResponse(StringTable.GetString(1223366320), dispatchError, ProtocolEvents.State.DeleteActivation_Offline)
+                    End If
+                Case 20
+                    response = _dispatcher.KeepAlive(sender, ProtocolEvents.State.KeepAlive, dispatchError)
+                    If dispatchError IsNot Nothing Then
+                        response = BuildErrorResponse(StringTable.GetString(1223364960), dispatchError, ProtocolEvents.State.KeepAlive)
+                    End If
+                Case 32
+                    response = _dispatcher.GetCorrespondence(sender, ProtocolEvents.State.GetCorrespondence, dispatchError)
+                    If dispatchError IsNot Nothing Then
+                        response = BuildErrorResponse(StringTable.GetString(1223364946), dispatchError, ProtocolEvents.State.GetCorrespondence)
+                    End If
+                Case 36
+                    response = _dispatcher.SetRegistration(sender, ProtocolEvents.State.SetRegistration, failure)
+                    If failure IsNot Nothing Then
+                        response = BuildErrorResponse(StringTable.GetString(1223364894), failure, ProtocolEvents.State.SetRegistration)
+                    End If
+                Case 164
+                    response = _dispatcher.GetAllRegistrations(sender, ProtocolEvents.State.GetAllRegistrations, failure)
+                    If failure IsNot Nothing Then
+                        response = BuildErrorResponse(StringTable.GetString(1223365111), failure, ProtocolEvents.State.GetAllRegistrations)
+                    End If
+                Case 64
+                    response = _dispatcher.ReceiveMail(sender, ProtocolEvents.State.ReceiveMail, dispatchError)
+                    If dispatchError IsNot Nothing Then
+                        response = BuildErrorResponse(StringTable.GetString(1223365053), dispatchError, ProtocolEvents.State.ReceiveMail)
+                    End If
+                Case 21
+                    response = _dispatcher.FullSync(sender, ProtocolEvents.State.FullSync, dispatchError)
+                    If dispatchError IsNot Nothing Then
+                        response = BuildErrorResponse(StringTable.GetString(1223365010), dispatchError, ProtocolEvents.State.FullSync)
+                    End If
+                Case 149
+                    response = _dispatcher.FullSyncOffline(sender, ProtocolEvents.State.FullSync_Offline, dispatchError)
+                    If dispatchError IsNot Nothing Then
+                        response = BuildErrorResponse(StringTable.GetString(1223364691), dispatchError, ProtocolEvents.State.FullSync_Offline)
+                    End If
+                Case 22
+                    response = _dispatcher.TestConnection(sender, ProtocolEvents.State.TestConnection, dispatchError)
+                    If dispatchError IsNot Nothing Then
+                        response = BuildErrorResponse(StringTable.GetString(1223364837), dispatchError, ProtocolEvents.State.TestConnection)
+                    End If
+                Case 23
+                    response = _dispatcher.Installation(sender, ProtocolEvents.State.Installation, dispatchError)
+                    If dispatchError IsNot Nothing Then
+                        response = BuildErrorResponse(StringTable.GetString(1223364820), dispatchError, ProtocolEvents.State.Installation)
+                    End If
+                Case 24
+                    response = _dispatcher.InitDongles(sender, ProtocolEvents.State.InitDongles, dispatchError)
+                    If dispatchError IsNot Nothing Then
+                        response = BuildErrorResponse(StringTable.GetString(1223364759), dispatchError, ProtocolEvents.State.InitDongles)
+                    End If
+                Case 38
+                    response = _dispatcher.GetPCInfo(sender, ProtocolEvents.State.GetPCInfo, dispatchError)
+                    If dispatchError IsNot Nothing Then
+                        response = BuildErrorResponse(StringTable.GetString(1223365440), dispatchError, ProtocolEvents.State.GetPCInfo)
+                    End If
+                Case Else
+                    ' This cast works only while the State enum's underlying type is Byte.
+                    ' Otherwise it throws, and the Catch below answers instead.
+                    Dim values As Byte() = DirectCast([Enum].GetValues(GetType(ProtocolEvents.State)), Byte())
+                    Dim unknownMessage As New TuTLogger.LogMsg(TuTLogger.Level.Warning, TuTLogger.Target.File, 3, Nothing, MyBase.UnknownFlagToString(StringTable.GetString(1223365435), request, values))
+                    _logger.Log(unknownMessage)
+                    ' The unknown flag is logged with the known values and answered with state
+                    ' None.
+                    response = CreateErrorResponse(unknownMessage.Message1, Nothing)
+            End Select
+        Catch ex As Exception
+            ' request is Nothing when the CommandRequest constructor itself threw.
+            Dim errorMessage As New TuTLogger.LogMsg(TuTLogger.Level.Warning, TuTLogger.Target.File, 5, ex, String.Format(StringTable.GetString(1223365624), MyBase.MsgObjectToString(request)))
+            _logger.Log(errorMessage)
+            response = CreateErrorResponse(errorMessage.Message1, Nothing)
+        End Try
+        Return response
+    End Function
+
+    ''' <summary>
+    ''' This handler only serves requests. A response message is rejected with an error reply and
+    ''' failure is set.
+    ''' </summary>
+    Protected Overrides Function HandleResponse(data As Byte(), sender As String, ByRef stream As TuTNet.Contracts.BaseProtocolStream, ByRef failure As Exception) As TuTNet.ResponseBase
+        failure = New NotImplementedException(StringTable.GetString(1223365545))
+        _logger.Log(TuTLogger.Level.Error, TuTLogger.Target.File, 1, failure, StringTable.GetString(1223365244), String.Empty, String.Empty, String.Empty)
+        Return CreateErrorResponse(failure.Message, failure)
+    End Function
+
+    ''' <summary>
+    ''' Error messages are rejected the same way as responses.
+    ''' </summary>
+    Protected Overrides Function HandleError(data As Byte(), sender As String, ByRef failure As Exception) As TuTNet.ResponseBase
+        failure = New NotImplementedException(StringTable.GetString(1223365205))
+        _logger.Log(TuTLogger.Level.Error, TuTLogger.Target.File, 1, failure, StringTable.GetString(1223365357), String.Empty, String.Empty, String.Empty)
+        Return CreateErrorResponse(failure.Message, failure)
+    End Function
+
+    ''' <summary>
+    ''' Every error reply is logged at Error level before it is built.
+    ''' </summary>
+    Private Function BuildErrorResponse(message As String, ex As Exception, state As ProtocolEvents.State) As TuTNet.ErrorResponse
+        _logger.Log(TuTLogger.Level.Error, TuTLogger.Target.File, 3, ex, message, String.Empty, String.Empty, String.Empty)
+        Return New ErrorReply(MyBase.ConvertErrorResponseToString(message, ex), state)
+    End Function
+
+    ''' <summary>
+    ''' Error replies raised by the base carry state None, since no request state is known there.
+    ''' </summary>
+    Protected Overrides Function CreateErrorResponse(message As String, ex As Exception) As TuTNet.ErrorResponse
+        Return BuildErrorResponse(message, ex, ProtocolEvents.State.None)
+    End Function
+
+    Private Sub OnHandleException(ex As Exception)
+        _logger.Log(TuTLogger.Level.Error, TuTLogger.Target.File, 1, ex, StringTable.GetString(1223365323), String.Empty, String.Empty, String.Empty)
+    End Sub
+
+End Class

@@ -1,0 +1,67 @@
+Imports System.IO
+Imports System.Security.Cryptography
+
+Friend NotInheritable Class ConfigEncryptor
+    Implements IPrimaryReader
+    Implements IDisposable
+
+#Region "Member Variables"
+
+    Private _asymCrypt As IKeyDeriver
+    Private _symAlgo As SymmetricAlgorithm
+
+#End Region
+
+#Region "CTor"
+
+    Friend Sub New(symAlgo As SymmetricAlgorithm, asymCrypt As IKeyDeriver)
+        Me._symAlgo = symAlgo
+        Me._asymCrypt = asymCrypt
+    End Sub
+
+#End Region
+
+#Region "Writing"
+
+    Friend Function EncryptString(ByVal value As String, ByRef invExc As ChainedException) As String
+        Dim ciphertext As Byte() = EncryptBytes(PairSplitter.FormatMessage(_asymCrypt.Separator(), _asymCrypt.Sign(value), value), invExc)
+        If ciphertext IsNot Nothing Then
+            Return ByteConverter.ConvertBytesToBase64(ciphertext)
+        Else
+            Return Nothing
+        End If
+    End Function
+
+#End Region
+
+#Region "Friend"
+
+    Friend Function EncryptBytes(ByVal plainText As String, ByRef invExc As ChainedException) As Byte()
+        Try
+            Using ciphertext As New MemoryStream()
+                Using cryptoStream As New CryptoStream(ciphertext, _symAlgo.CreateEncryptor(), CryptoStreamMode.Write)
+                    Dim bytesToEncrypt As Byte() = ByteConverter.ConvertEncoding(plainText)
+                    cryptoStream.Write(bytesToEncrypt, 0, bytesToEncrypt.Length)
+                    cryptoStream.FlushFinalBlock()
+                End Using
+                Return ciphertext.ToArray()
+            End Using
+        Catch cryptoException As CryptographicException
+            invExc = New ConfigurationFailedException("string was either tampered with OR was not encrypted using the same cryptosystem.", cryptoException)
+            Return Nothing
+        Catch ex As Exception
+            invExc = New ChainedException("unknown even exception. Decryption error", ex)
+            Return Nothing
+        End Try
+    End Function
+
+#End Region
+
+#Region "IDisposable"
+
+    Friend Sub Dispose() Implements IDisposable.Dispose
+    End Sub
+
+#End Region
+
+End Class

@@ -1,0 +1,3 @@
+Friend Interface IAuthSource
+    Function GetAuthResult() As IAuthResult
+End Interface

@@ -1,0 +1,3 @@
+Friend Interface IRefreshable
+    Sub Refresh()
+End Interface

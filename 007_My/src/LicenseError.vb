@@ -1,0 +1,7 @@
+Friend NotInheritable Class LicenseError
+    Inherits Exception
+
+    Friend Sub New(message As String)
+        MyBase.New(message)
+    End Sub
+End Class
