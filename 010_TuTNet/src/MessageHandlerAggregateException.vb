@@ -11,4 +11,8 @@ Public Class MessageHandlerAggregateException
         MyBase.New(message, innerExceptions)
     End Sub
 
+    Public Sub New([message] As String, ParamArray innerExceptions As Exception())
+        MyBase.New(message, innerExceptions)
+    End Sub
+
 End Class
