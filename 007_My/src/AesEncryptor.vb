@@ -9,15 +9,15 @@ Friend NotInheritable Class AesEncryptor
         _signer = New HmacSigner(_cipher)
     End Sub
 
-    Friend Function Separator() As Char
+    Friend Function Separator() As Char Implements IKeyDeriver.Separator, IHashSigner.Separator
         Return DirectCast(_signer, IKeyDeriver).Separator()
     End Function
 
-    Friend Function ComputeSignature(value As String) As String
+    Friend Function ComputeSignature(value As String) As String Implements IKeyDeriver.ComputeSignature
         Return _signer.ComputeSignature(value)
     End Function
 
-    Friend Function VerifySignature(value As String, signature As String) As Boolean
+    Friend Function VerifySignature(value As String, signature As String) As Boolean Implements IHashSigner.VerifySignature
         Return _signer.VerifySignature(value, signature)
     End Function
 

@@ -23,17 +23,17 @@ Friend NotInheritable Class CompositeReader
         selector = New ProxyCredentialValidator(encryptor, decryptor)
     End Sub
 
-    Friend Function ReadChar() As Char
+    Friend Function ReadChar() As Char Implements IKeyDeriver.Separator, IHashSigner.Separator
         ' DirectCast throws InvalidCastException if the signer does not also implement
         ' IKeyDeriver.
         Return DirectCast(signer, IKeyDeriver).Separator()
     End Function
 
-    Friend Function ReadString(ByVal value As String) As String
+    Friend Function ReadString(ByVal value As String) As String Implements IKeyDeriver.ComputeSignature
         Return DirectCast(signer, IKeyDeriver).ComputeSignature(value)
     End Function
 
-    Friend Function CompareKeys(ByVal value As String, ByVal signature As String) As Boolean
+    Friend Function CompareKeys(ByVal value As String, ByVal signature As String) As Boolean Implements IHashSigner.VerifySignature
         Return DirectCast(signer, IHashSigner).VerifySignature(value, signature)
     End Function
 
@@ -49,11 +49,11 @@ Friend NotInheritable Class CompositeReader
     ''' Failures come back through the ByRef argument, so callers must check it as well as the
     ''' result.
     ''' </summary>
-    Friend Function ReadNext(ByVal value As String, ByRef failure As ChainedException) As String
+    Friend Function ReadNext(ByVal value As String, ByRef failure As ChainedException) As String Implements IReaderHost.ReadNext
         Return primaryReader.ReadNext(value, failure)
     End Function
 
-    Friend Function ReadPrevious(ByVal value As String, ByRef failure As ChainedException) As String
+    Friend Function ReadPrevious(ByVal value As String, ByRef failure As ChainedException) As String Implements IReaderHost.ReadPrevious
         Return secondaryReader.ReadPrevious(value, failure)
     End Function
 End Class

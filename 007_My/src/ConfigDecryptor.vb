@@ -23,7 +23,7 @@ Friend NotInheritable Class ConfigDecryptor
 
 #Region "Reading"
 
-    Friend Function ReadVerifiedValue(ByVal value As String, ByRef invExc As ChainedException) As String
+    Friend Function ReadVerifiedValue(ByVal value As String, ByRef invExc As ChainedException) As String Implements ISecondaryReader.ReadPrevious
         Dim decrypted As String = DecryptString(value, invExc)
         If decrypted IsNot Nothing Then
             Dim signedEncrypted As Tuple(Of String, String) = PairSplitter.SplitPair(_asymCrypt.Separator(), decrypted, invExc)

@@ -23,8 +23,8 @@ Friend NotInheritable Class ConfigEncryptor
 
 #Region "Writing"
 
-    Friend Function EncryptString(ByVal value As String, ByRef invExc As ChainedException) As String
-        Dim ciphertext As Byte() = EncryptBytes(PairSplitter.FormatMessage(_asymCrypt.Separator(), _asymCrypt.Sign(value), value), invExc)
+    Friend Function EncryptString(ByVal value As String, ByRef invExc As ChainedException) As String Implements IPrimaryReader.ReadNext
+        Dim ciphertext As Byte() = EncryptBytes(PairSplitter.FormatMessage(_asymCrypt.Separator(), _asymCrypt.ComputeSignature(value), value), invExc)
         If ciphertext IsNot Nothing Then
             Return ByteConverter.ConvertBytesToBase64(ciphertext)
         Else

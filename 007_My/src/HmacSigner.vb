@@ -9,11 +9,11 @@ Friend NotInheritable Class HmacSigner
         _algorithm = algorithm
     End Sub
 
-    Friend Function Separator() As Char
+    Friend Function Separator() As Char Implements IKeyDeriver.Separator, IHashSigner.Separator
         Return "¶"c
     End Function
 
-    Friend Function ComputeSignature(value As String) As String
+    Friend Function ComputeSignature(value As String) As String Implements IKeyDeriver.ComputeSignature
         Dim result As String
         Using hmac As New HMACSHA512(_algorithm.Key)
             result = ByteConverter.Convert(hmac.ComputeHash(ByteConverter.Convert(value))).Replace("¶"c, " "c)
@@ -21,7 +21,7 @@ Friend NotInheritable Class HmacSigner
         Return result
     End Function
 
-    Friend Function VerifySignature(value As String, signature As String) As Boolean
+    Friend Function VerifySignature(value As String, signature As String) As Boolean Implements IHashSigner.VerifySignature
         Return ComputeSignature(value).Equals(signature)
     End Function
 

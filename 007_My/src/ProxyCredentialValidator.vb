@@ -9,7 +9,7 @@ Friend NotInheritable Class ProxyCredentialValidator
         _decryptor = decryptor
     End Sub
 
-    Friend Function ReadEncoded(value As String) As String
+    Friend Function ReadEncoded(value As String) As String Implements ISelector.ReadEncoded
         Dim failure As ChainedException = Nothing
         Dim bytes As Byte() = _encryptor.EncryptBytes(value, failure)
         If failure IsNot Nothing Then
@@ -18,7 +18,7 @@ Friend NotInheritable Class ProxyCredentialValidator
         Return ByteConverter.ToEncodedString(bytes)
     End Function
 
-    Friend Function Matches(plainText As String, encrypted As String) As Boolean
+    Friend Function Matches(plainText As String, encrypted As String) As Boolean Implements ISelector.Matches
         Dim result As Boolean
         Dim failure As ChainedException = Nothing
         Dim decrypted As String = _decryptor.DecryptString(encrypted, failure)

@@ -86,6 +86,14 @@ Public NotInheritable Class ProxySettingsControl
 
     Public Event ProxyChanged As SettingsSavedHandler
 
+    Public Sub AddSavedHandler(handler As SettingsSavedHandler)
+        AddHandler ProxyChanged, handler
+    End Sub
+
+    Public Sub RemoveSavedHandler(handler As SettingsSavedHandler)
+        RemoveHandler ProxyChanged, handler
+    End Sub
+
 #End Region
 
 End Class

@@ -38,6 +38,14 @@ Public NotInheritable Class ProxyStateNames
         Return _ProxyCredentialUseStateCache(useProxyCredentialState)
     End Function
 
+    Public Function ParseProxyState(value As String) As AuthProxyConfig.UseProxyStates
+        Return _getKeyTypeFromValString(_ProxyUseStateCache, value)
+    End Function
+
+    Public Function ParseCredentialsState(value As String) As AuthProxyConfig.UseCredentialsStates
+        Return _getKeyTypeFromValString(_ProxyCredentialUseStateCache, value)
+    End Function
+
     Private Function _getKeyTypeFromValString(Of KeyType)(dicIn As Dictionary(Of KeyType, String), valueIn As String) As KeyType
         Return dicIn.FirstOrDefault(Function(kvp) kvp.Value = valueIn).Key
     End Function

@@ -1,6 +1,6 @@
 Namespace My
 
-    Partial Friend Class AppStartup
+    Partial Friend Class MyApplication
         Inherits Global.Microsoft.VisualBasic.ApplicationServices.WindowsFormsApplicationBase
 
         <Global.System.Diagnostics.DebuggerStepThroughAttribute()>  _
@@ -14,7 +14,7 @@ Namespace My
 
         <Global.System.Diagnostics.DebuggerStepThroughAttribute()>  _
         Protected Overrides Sub OnCreateMainForm()
-            Me.MainForm = My.Forms.ProxyForm
+            Me.MainForm = My.Forms.MainForm
         End Sub
     End Class
 End Namespace
