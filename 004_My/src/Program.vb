@@ -66,7 +66,7 @@ Module Startup
         For Each arg As String In args
             ' Only the first two characters choose the option, so "-cX=abc" also sets the first
             ' option.
-            Dim argName As String = arg.Substring(0, 2)
+            Dim argName As String = Left(arg, 2)
             Dim value As String
             Select Case argName
                 Case "-c"

@@ -12,6 +12,38 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("127.0.0.1")>  _
+        Public ReadOnly Property ServiceAddress() As String
+            Get
+                Return CType(Me("ServiceAddress"),String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("50100")>  _
+        Public ReadOnly Property ServicePort() As Integer
+            Get
+                Return CType(Me("ServicePort"),Integer)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("5000")>  _
+        Public ReadOnly Property TCPTimeout() As Integer
+            Get
+                Return CType(Me("TCPTimeout"),Integer)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("10000")>  _
+        Public ReadOnly Property CallTimeout() As Integer
+            Get
+                Return CType(Me("CallTimeout"),Integer)
+            End Get
+        End Property
     End Class
 
 End Namespace
