@@ -37,6 +37,7 @@ Public Module ServiceConsoleHost
             AddHandler ServiceEventLog.EntryWritten, AddressOf ServiceEventLog_EntryWritten
 
             PipeServerThread = New Thread(AddressOf PipeServ)
+            CreatePipeServer()
             PipeServerThread.Start()
             [ReadOnly] = True
 
@@ -59,6 +60,7 @@ Public Module ServiceConsoleHost
                 Console.WriteLine()
 
             Loop While [ReadOnly]
+            ServiceEventLog.Dispose()
         Catch ex As Exception
             ' Show exception
             Console.WriteLine("Unexpected Error:")
@@ -98,8 +100,8 @@ Public Module ServiceConsoleHost
                     Console.WriteLine("We expect at least a second argument")
                 End If
             Case "exit"
-                Call StopService()
                 [ReadOnly] = False
+                Call StopService()
             Case Else
                 Console.WriteLine("Command not recognized.")
         End Select
@@ -107,7 +109,7 @@ Public Module ServiceConsoleHost
 
     Private Sub ServiceEventLog_EntryWritten(ByVal sender As Object, ByVal e As EntryWrittenEventArgs)
         If e.Entry.Source = [ServiceName] Then
-            Console.WriteLine(String.Format("{0}   --   EventCenter   ---  {1}", e.Entry.TimeWritten.ToString("dd-MM-yyyy hh:mm:ss"), e.Entry.Category, e.Entry.Message))
+            Console.WriteLine(String.Format("{0}   --   EventCenter   ---  {1}  ---  {2}", e.Entry.TimeWritten.ToString("dd-MM-yyyy hh:mm:ss"), e.Entry.Category, e.Entry.Message))
         End If
     End Sub
 
@@ -120,24 +122,28 @@ Public Module ServiceConsoleHost
 
     Private Sub StopService()
         Try
-            pipeServer.Dispose()
+            Dim server As NamedPipeServerStream = pipeServer
             pipeServer = Nothing
             Dim tempClientPipe As NamedPipeClientStream = New NamedPipeClientStream("LicClientRunnerPipe")
             Using tempClientPipe
                 tempClientPipe.Connect()
             End Using
-            PipeServerThread.Abort()
+            server.Dispose()
         Catch ex As Exception
             Console.WriteLine(String.Format("Utimate Catch Ex {0}", ex.Message))
         End Try
+        PipeServerThread.Abort()
     End Sub
 
     Private Sub PipeServ()
-        CreatePipeServer()
 
         Do
             ' If pipe server disposed correctly by the abort process, I should then connect and receive a negative result
-            pipeServer.WaitForConnection()
+            Try
+                pipeServer.WaitForConnection()
+            Catch ex As Exception When pipeServer Is Nothing
+                Exit Sub
+            End Try
 
             If pipeServer Is Nothing Then
                 Exit Sub
@@ -173,6 +179,7 @@ Public Module ServiceConsoleHost
 
                 pipeServer.Disconnect()
 
+            Catch ex As ThreadAbortException ' "exit" sent through the pipe: StopService ends this thread
             Catch ex As Exception
                 Console.WriteLine(String.Format("Listening Ex controlled: {0}", ex.ToString()))
             End Try
