@@ -10,4 +10,8 @@ Friend Module StringTable
         Return [Get](id)
     End Function
 
+    Friend Function axx(id As Integer) As String
+        Return [Get](id)
+    End Function
+
 End Module
