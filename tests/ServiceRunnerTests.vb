@@ -44,19 +44,34 @@ Public Class ServiceRunnerTests
         If Directory.Exists(logDir) Then Directory.Delete(logDir, True)
     End Sub
 
-    ' J11: a command sent through LicClientRunnerPipe (Int32 length, UTF-16 text) runs and is
-    ' answered with one byte.
+    ' Sends a command through LicClientRunnerPipe (Int32 length, UTF-16 text) and returns the
+    ' answer byte; a client that does not wait for it leaves at once and gets -1.
+    Private Shared Function SendThroughPipe(command As String, Optional waitForAnswer As Boolean = True) As Integer
+        Using client As New NamedPipeClientStream("LicClientRunnerPipe")
+            client.Connect(20000)
+            Dim text As Byte() = Encoding.Unicode.GetBytes(command)
+            client.Write(BitConverter.GetBytes(text.Length), 0, 4)
+            client.Write(text, 0, text.Length)
+            Return If(waitForAnswer, client.ReadByte(), -1)
+        End Using
+    End Function
+
+    ' J11: a command sent through the pipe runs and is answered with one byte.
     <Fact>
     Public Sub PipeCommandRunsAndIsAnsweredWithOneByte()
         StartRunner()
-        Using client As New NamedPipeClientStream("LicClientRunnerPipe")
-            client.Connect(20000)
-            Dim text As Byte() = Encoding.Unicode.GetBytes("nc x")
-            client.Write(BitConverter.GetBytes(text.Length), 0, 4)
-            client.Write(text, 0, text.Length)
-            Assert.Equal(0, client.ReadByte())
-        End Using
+        Assert.Equal(0, SendThroughPipe("nc x"))
         Assert.NotNull(WaitForLine("Command x not recognized."))
+        ExitRunner()
+    End Sub
+
+    ' A client gone before its answer is written: the runner goes on serving the pipe.
+    <Fact>
+    Public Sub PipeServesOnAfterAClientLeftEarly()
+        StartRunner()
+        SendThroughPipe("start a b", waitForAnswer:=False)
+        Assert.NotNull(WaitForLine("Startup Failed."))
+        Assert.Equal(0, SendThroughPipe("nc x"))
         ExitRunner()
     End Sub
 

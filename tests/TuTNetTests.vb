@@ -28,7 +28,8 @@ Public Class TuTNetTests
         End Sub
     End Class
 
-    ' Server side: echoes, refuses "fail" with code 7; a slow one outlasts its call timeout.
+    ' Server side: echoes, refuses "fail" with code 7, reports an error for "report"; a slow one
+    ' outlasts its call timeout.
     ' Client side: records what comes back. Its own error responses carry code 9.
     Private Class RecordingHandler
         Inherits MessageHandlerSpecific
@@ -47,6 +48,7 @@ Public Class TuTNetTests
         Protected Overrides Function HandleRequest(flags As Byte(), data As String, ByRef stream As Contracts.BaseProtocolStream, ByRef err As Exception) As ResponseBase
             If slow Then Thread.Sleep(2000)
             If data = "fail" Then Return New TestError(Type, 7, "refused")
+            If data = "report" Then err = New Exception("reported")
             Return New TestResponse(Type, "echo:" & data)
         End Function
 
@@ -93,6 +95,46 @@ Public Class TuTNetTests
         Return server
     End Function
 
+    ' Stands for a caller's synchronization context: what RunServerAsync, an Async Sub, throws is
+    ' posted here instead of ending the test process.
+    Private Class CatchingContext
+        Inherits SynchronizationContext
+        Public ReadOnly Thrown As New List(Of Exception)
+
+        Public Overrides Sub Post(d As SendOrPostCallback, state As Object)
+            Try
+                d(state)
+            Catch ex As Exception
+                SyncLock Thrown
+                    Thrown.Add(ex)
+                End SyncLock
+            End Try
+        End Sub
+    End Class
+
+    ' A server on the given port of 127.0.0.1 with the handler of outer type 10, started in
+    ' context; log collects its log lines.
+    Private Shared Function StartInContext(port As Integer, timeout As Integer, log As List(Of String), context As CatchingContext) As CommunicatorServer
+        Dim server As New CommunicatorServer(New TCPProtocolServer(IPAddress.Loopback, port, timeout),
+                                             Sub(msg As String)
+                                                 SyncLock log
+                                                     log.Add(msg)
+                                                 End SyncLock
+                                             End Sub,
+                                             Sub(ex As Exception)
+                                             End Sub)
+        server.AddMsgHandler(New RecordingHandler(10))
+        Task.Run(Sub()
+                     SynchronizationContext.SetSynchronizationContext(context)
+                     Try
+                         server.RunServerAsync()
+                     Finally
+                         SynchronizationContext.SetSynchronizationContext(Nothing)
+                     End Try
+                 End Sub).Wait()
+        Return server
+    End Function
+
     Private Shared Function SendTo(port As Integer, outerType As Byte, data As String, handler As RecordingHandler) As RecordingHandler
         Dim client As New CommunicatorClient(New TCPProtocolClient(IPAddress.Loopback, port, 5000))
         client.AddMsgHandler(handler)
@@ -120,6 +162,68 @@ Public Class TuTNetTests
             Dim h As RecordingHandler = SendTo(port, type, "fail", New RecordingHandler(type))
             Assert.Equal(New Byte() {code}, h.ErrorFlags)
             Assert.False(String.IsNullOrEmpty(h.Received))
+        End Using
+    End Sub
+
+    ' An error the handler sets beside its response reaches the server's exception report.
+    <Fact>
+    Public Sub HandlerErrorReachesTheServersReport()
+        Dim port As Integer = FreePort()
+        Dim errors As New List(Of Exception)
+        Using server As CommunicatorServer = StartServer(port, errors)
+            Assert.Equal("echo:report", SendTo(port, 10, "report", New RecordingHandler(10)).Received)
+            Assert.Equal("reported", Assert.Single(errors).Message)
+        End Using
+    End Sub
+
+    ' Stopped and run again, the same server serves again.
+    <Fact>
+    Public Sub RestartedServerServesAgain()
+        Dim port As Integer = FreePort()
+        Using server As CommunicatorServer = StartServer(port, New List(Of Exception))
+            server.StopServer()
+            Task.Run(AddressOf server.RunServerAsync).Wait()
+            ' Time for the new run's loop to reach its first wait before the client comes.
+            Thread.Sleep(500)
+            Assert.Equal("echo:again", SendTo(port, 10, "again", New RecordingHandler(10)).Received)
+        End Using
+    End Sub
+
+    ' A start that fails (the port is taken) is reported to the caller's context and leaves the
+    ' server inactive, so StopServer has nothing to wait for.
+    <Fact>
+    Public Sub FailedStartLeavesTheServerInactive()
+        Dim taken As New TcpListener(IPAddress.Loopback, 0)
+        taken.Start()
+        Dim log As New List(Of String)
+        Dim context As New CatchingContext()
+        Try
+            Using server As CommunicatorServer = StartInContext(CType(taken.LocalEndpoint, IPEndPoint).Port, 5000, log, context)
+                Assert.Single(context.Thrown)
+                server.StopServer()
+                Assert.Equal("communicator_stopRequest_frucstrated", log.Last())
+            End Using
+        Finally
+            taken.Stop()
+        End Try
+    End Sub
+
+    ' StopServer gives up while a silent client holds the loop; when the loop ends later, the run
+    ' ends without an error.
+    <Fact>
+    Public Sub LoopEndingAfterAStopTimeoutEndsQuietly()
+        Dim port As Integer = FreePort()
+        Dim log As New List(Of String)
+        Dim context As New CatchingContext()
+        Using server As CommunicatorServer = StartInContext(port, 3000, log, context)
+            Using silent As New TcpClient()
+                silent.Connect(IPAddress.Loopback, port)
+                Thread.Sleep(300)
+                server.StopServer()
+                Assert.Contains("Server shutdown timed out after 2000ms.", log)
+                Assert.True(SpinWait.SpinUntil(Function() log.Contains("communicator_stop") OrElse context.Thrown.Count > 0, 10000))
+                Assert.Empty(context.Thrown)
+            End Using
         End Using
     End Sub
 

@@ -37,8 +37,7 @@ Public Module ServiceConsoleHost
             AddHandler ServiceEventLog.EntryWritten, AddressOf ServiceEventLog_EntryWritten
 
             PipeServerThread = New Thread(AddressOf PipeServ)
-            CreatePipeServer()
-            PipeServerThread.Start()
+            If CreatePipeServer() Then PipeServerThread.Start()
             [ReadOnly] = True
 
             Console.WriteLine("Enter any valid command to begin (eg. help)" & vbCrLf & "Enter the command 'exit' to exit.")
@@ -126,7 +125,8 @@ Public Module ServiceConsoleHost
             pipeServer = Nothing
             Dim tempClientPipe As NamedPipeClientStream = New NamedPipeClientStream("LicClientRunnerPipe")
             Using tempClientPipe
-                tempClientPipe.Connect()
+                ' Nobody accepts when "exit" came through the pipe itself: give up after a second.
+                tempClientPipe.Connect(1000)
             End Using
             server.Dispose()
         Catch ex As Exception
@@ -182,6 +182,7 @@ Public Module ServiceConsoleHost
             Catch ex As ThreadAbortException ' "exit" sent through the pipe: StopService ends this thread
             Catch ex As Exception
                 Console.WriteLine(String.Format("Listening Ex controlled: {0}", ex.ToString()))
+                pipeServer?.Disconnect()
             End Try
         Loop
     End Sub

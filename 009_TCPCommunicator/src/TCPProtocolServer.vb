@@ -77,6 +77,8 @@ Public Class TCPProtocolServer
     ''' Although private, this is still callable through the IBaseProtocolServer interface.
     ''' </summary>
     Private Function AcceptClient() As BaseProtocolStream Implements IBaseProtocolServer.AcceptClient
+        ' Stop drops the listener, so after it, as before Start, there is none to accept with.
+        If Me.server Is Nothing Then Throw New BaseProtocolException("The server was never started")
         Try
             ' This blocks until a client connects. Calling Stop from another thread ends the wait
             ' with a SocketException.

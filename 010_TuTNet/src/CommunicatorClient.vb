@@ -65,6 +65,8 @@ Public Class CommunicatorClient
                     Dim handlerEx As MessageHandlerException = Me._MessageHandlerGeneral.BuildCloseException(stream)
                     Throw New CommunicatorAggregateException("Error reading response", New Exception() {handlerEx, ex})
                 End If
+            Catch ex As CommunicatorAggregateException
+                Throw
             Catch ex As Exception
                 Dim handlerEx As MessageHandlerException = Me._MessageHandlerGeneral.BuildCloseException(stream)
                 Throw New CommunicatorAggregateException("Response couldn't be read", New Exception() {handlerEx, ex})

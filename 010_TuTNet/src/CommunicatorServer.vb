@@ -35,8 +35,7 @@ Public Class CommunicatorServer
         Me.mHandleLog = HandleLog
         Me.mHandleException = HandleException
         Me.mServer = server
-        ' Created once here and never replaced. Once cancelled, a later run leaves its loop at the
-        ' first wait.
+        ' Replaced by each run, so a run after StopServer does not start out cancelled.
         _Cancel = New CancellationTokenSource
     End Sub
 
@@ -56,16 +55,19 @@ Public Class CommunicatorServer
     Public Async Sub RunServerAsync()
         If Not _IsActive Then 'only if not started
             Try
+                _Cancel = New CancellationTokenSource
                 _IsActive = True
                 Me.mServer.Start()
 
                 _HandleLog("communicator_start")
                 ' Returns only when the loop ends, which happens on cancellation.
                 Await Task.Run(AddressOf Me.StartInnerLoop)
-                Me.mServer.Stop()
+                ' Nothing when StopServer timed out and dropped the server meanwhile.
+                If Me.mServer IsNot Nothing Then Me.mServer.Stop()
                 _HandleLog("communicator_stop")
                 _IsActive = False
             Catch ex As Exception
+                _IsActive = False
                 Try
                     If Me.mServer IsNot Nothing Then Me.mServer.Stop()
                     Me.mServer = Nothing

@@ -8,6 +8,7 @@ Public MustInherit Class MessageHandlerSpecific
     Inherits MessageHandlerBase
 
     Public Delegate Sub MsgHandler_HandleException(ByVal ex As Exception)
+    Private Delegate Function HandleMethodCall(ByRef err As Exception) As ResponseBase
 
     Protected _On_HandleException As MsgHandler_HandleException
 
@@ -61,7 +62,7 @@ Public MustInherit Class MessageHandlerSpecific
         If ConsumeFlagsAndData(reader, flagLengthRequest, flags, data, err, lastError) Then
             ' flags and data are captured by the lambda, and reader.GetStream() is evaluated on
             ' the worker thread.
-            Return HandleThreadedWithTimeOut(Function(e As Exception)
+            Return HandleThreadedWithTimeOut(Function(ByRef e As Exception)
                                                  Return HandleRequest(flags, data, reader.GetStream(), e)
                                              End Function, My.Resources.MsgHandler_HandleResquest, lastError)
         Else
@@ -74,7 +75,7 @@ Public MustInherit Class MessageHandlerSpecific
         Dim data As String = String.Empty
         Dim err As ErrorResponse = Nothing
         If ConsumeFlagsAndData(reader, flagLengthResponse, flags, data, err, lastError) Then
-            Return HandleThreadedWithTimeOut(Function(e As Exception)
+            Return HandleThreadedWithTimeOut(Function(ByRef e As Exception)
                                                  Return HandleResponse(flags, data, reader.GetStream(), e)
                                              End Function, My.Resources.MsgHandler_HandleResponse, lastError)
         Else
@@ -87,7 +88,7 @@ Public MustInherit Class MessageHandlerSpecific
         Dim data As String = String.Empty
         Dim err As ErrorResponse = Nothing
         If ConsumeFlagsAndData(reader, flagLengthError, flags, data, err, lastError) Then
-            Return HandleThreadedWithTimeOut(Function(e As Exception)
+            Return HandleThreadedWithTimeOut(Function(ByRef e As Exception)
                                                  Return HandleError(flags, data, e)
                                              End Function, My.Resources.MHS_Error, lastError)
         Else
@@ -100,9 +101,9 @@ Public MustInherit Class MessageHandlerSpecific
     ''' -1 waits without limit. On timeout the task is not cancelled: it keeps running and its
     ''' result is ignored.
     ''' </summary>
-    Private Function HandleThreadedWithTimeOut(ByVal HandleMethod As Func(Of Exception, ResponseBase), ByVal addInfo As String, ByRef err As Exception) As ResponseBase
-        ' A lambda cannot capture a ByRef parameter, so the incoming error is copied into a local
-        ' first.
+    Private Function HandleThreadedWithTimeOut(ByVal HandleMethod As HandleMethodCall, ByVal addInfo As String, ByRef err As Exception) As ResponseBase
+        ' A lambda cannot capture a ByRef parameter, so the error goes through a local, and what the
+        ' handler sets there is copied back once it has finished.
         Dim handlerError As Exception = err
         Dim t As Task(Of ResponseBase) = Task.Run(Function()
                                                       Return HandleMethod.Invoke(handlerError)
@@ -118,6 +119,7 @@ Public MustInherit Class MessageHandlerSpecific
         End Try
         ' Reached only after the task completed. If the handler threw, Result raises an
         ' AggregateException, which the dispatcher's general catch turns into an error response.
+        err = handlerError
         Return t.Result
     End Function
 
