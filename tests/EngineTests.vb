@@ -8,13 +8,17 @@ Imports TuTNet
 ' free port of 127.0.0.1 through ProtocolMessageHandler and MessageDispatcher.
 Public Class EngineTests
 
-    ' Keeps the engine's log lines out of the test output.
+    ' Keeps the engine's log lines out of the test output, and keeps them.
     Private Class QuietLogger
         Inherits TuTLogger.Logger
+        Public ReadOnly Lines As New List(Of String)
         Public Sub New()
             MyBase.New("test")
         End Sub
         Protected Overrides Sub WriteLine(line As String)
+            SyncLock Lines
+                Lines.Add(line)
+            End SyncLock
         End Sub
     End Class
 
@@ -100,9 +104,10 @@ Public Class EngineTests
 
     ' The licence server stand-in refuses, the dongle stand-in finds none, an unknown flag has no
     ' state: each is an error reply carrying the request's state (None, with the known flags, for the
-    ' unknown flag).
+    ' unknown flag), and not a failure of the request processing besides.
     <Theory>
     <InlineData(1, 1, "refused Logon")>
+    <InlineData(36, 36, "refused SetRegistration")>
     <InlineData(24, 24, "No dongle")>
     <InlineData(99, 0, "(0|1|4|5|8|9|10|11|16|")>
     Public Sub FailuresBecomeErrorRepliesWithTheirState(flag As Byte, state As Byte, text As String)
@@ -112,6 +117,7 @@ Public Class EngineTests
             Assert.True(reply.IsError)
             Assert.Equal(state, reply.Flag)
             Assert.Contains(text, reply.Data)
+            Assert.DoesNotContain(DirectCast(engine.Logger, QuietLogger).Lines, Function(line) line.Contains("Request processing reported an exception."))
         Finally
             engine.Shutdown()
         End Try

@@ -15,9 +15,29 @@ Public Class ProxySettingsTests
         Inherits MarshalByRefObject
 
         Private _saved As Boolean
+        Private ReadOnly _boxes As New List(Of String)
 
-        Private Shared Function NewControl() As Object
-            Return Activator.CreateInstance(Assembly.Load("ProxySettings").GetType("ProxySettingsControl"))
+        ' A Windows Forms timer on this thread ticks inside a message box's loop, and closes the box
+        ' after noting its caption.
+        Private Function NewControl() As Object
+            Dim control As Object = Activator.CreateInstance(Assembly.Load("ProxySettings").GetType("ProxySettingsControl"))
+            Dim timer As Object = Activator.CreateInstance(control.GetType().BaseType.Assembly.GetType("System.Windows.Forms.Timer"))
+            timer.Interval = 100
+            timer.GetType().GetEvent("Tick").AddEventHandler(timer, New EventHandler(AddressOf CloseBoxes))
+            timer.Start()
+            Return control
+        End Function
+
+        Private Sub CloseBoxes(timer As Object, e As EventArgs)
+            Dim application As Type = timer.GetType().Assembly.GetType("System.Windows.Forms.Application")
+            For Each box As Object In New ArrayList(DirectCast(application.GetProperty("OpenForms").GetValue(Nothing), ICollection))
+                _boxes.Add(box.Text)
+                box.Close()
+            Next
+        End Sub
+
+        Public Function Boxes() As String()
+            Return _boxes.ToArray()
         End Function
 
         Public Function Load() As String()
@@ -87,6 +107,26 @@ Public Class ProxySettingsTests
                           Assert.Equal("Save", section.Attribute("useCredentials").Value)
                           Assert.DoesNotContain("s3cret!", section.Attribute("password").Value)
                           Assert.Equal({"Use a proxy", "Save credentials", "http://proxy.example.test:8080/", "alice", "s3cret!"}, driver.Load())
+                      End Sub)
+    End Sub
+
+    ' A config without the proxy section, or an address that is no absolute URI: Save shows the
+    ' error box, writes nothing and raises nothing.
+    <Theory>
+    <InlineData(True, "http://proxy.example.test:8080/")>
+    <InlineData(False, "proxy.example.test")>
+    Public Sub SaveRefusesWithAnErrorBox(withoutSection As Boolean, url As String)
+        WithCopiedExe(Sub(driver, config)
+                          If withoutSection Then
+                              Dim document As XDocument = XDocument.Load(config)
+                              document.Root.Element("configSections").Remove()
+                              document.Root.Element("authProxyConfig").Remove()
+                              document.Save(config)
+                          End If
+                          Dim before As String = File.ReadAllText(config)
+                          Assert.False(driver.Save("Use a proxy", "Save credentials", url, "alice", "s3cret!"))
+                          Assert.Contains("Error", driver.Boxes())
+                          Assert.Equal(before, File.ReadAllText(config))
                       End Sub)
     End Sub
 

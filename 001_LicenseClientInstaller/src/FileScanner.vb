@@ -23,7 +23,7 @@ Friend Class FileScanner
         End If
 
         Dim servicePath As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86), "ClientService", "ClientService.Service.exe")
-        If File.Exists(filepath) Then
+        If File.Exists(servicePath) Then
             clientsvcService = New ComponentGroup_StaticKeys(String.Format("{0}ClientService.Service", prefix))
             clientsvcService.GenerateComponent.Add("Version", Me.ReadVersion(servicePath))
             result.Add(clientsvcService)

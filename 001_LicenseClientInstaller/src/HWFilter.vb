@@ -107,7 +107,7 @@ Friend Class HWFilter
 
         If param.ComponentIndex < -1 Then
             Throw New ArgumentException(String.Format("ComponentIndex {0} is not allowed. Must be -1 or bigger.", param.ComponentIndex))
-        ElseIf param.ComponentIndex > cleaned.Count Then
+        ElseIf param.ComponentIndex >= Math.Max(cleaned.Count, 1) Then ' index 0 of no components gives "" below
             Throw New FingerprintException(String.Format("Group {0} not found.", param.Name))
         End If
 

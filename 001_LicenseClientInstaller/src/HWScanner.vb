@@ -34,7 +34,7 @@ Friend Class HWScanner
     ''' </summary>
     Friend Shared Function ValidateAggregateFingerprint(scanResults As AggregateFingerprint) As Boolean
         Dim result As Boolean = False
-        Dim virtualMachine As Boolean = IsVirtual(scanResults)
+        Dim virtualMachine As Boolean = scanResults IsNot Nothing AndAlso IsVirtual(scanResults)
 
         If scanResults IsNot Nothing AndAlso scanResults.Fingerprints.Count = 8 Then
             Dim l As Integer() = If(virtualMachine, {8, 8, 20, 8, 8, 20, 20, 8}, {18, 18, 18, 15, 15, 5, 5, 5})

@@ -54,7 +54,7 @@ Friend Module TagEditor
         Dim result As New TagComplex
         ReDim result._Value(tags.Length - 1)
         For index = 0 To tags.Length - 1
-            result._Value(index) = _Generate_TagSimple(tags(index))
+            result._Value(index) = Generate(tags(index))
         Next
         Return result
     End Function

@@ -75,8 +75,11 @@ Friend Module TagParser
                 End Try
             Loop
             ' Exactly one element means the outermost "[" was closed. More than one means an
-            ' unclosed "[" or a second top-level group.
-            If TagStack.Count = 1 Then
+            ' unclosed "[" or a second top-level group. One still open, or text or an escape left
+            ' after it, is a truncated message.
+            If TagStack.Count = 1 AndAlso (CType(TagStack.Peek, TagComplex).isOpen Or CharacterStack.Count > 0 Or state = stEscape) Then
+                Throw New TagParserException("Open Tags left.")
+            ElseIf TagStack.Count = 1 Then
                 'Everything is OK
                 Dim CompleteList As TagBase = TagStack.Pop
                 If CompleteList.GetType.Equals(GetType(TagComplex)) Then

@@ -107,9 +107,11 @@ Friend Module TagParser
 				End Try
 			End While
 
-			' Exactly the root tag must remain. Empty input never pushes a tag and ends with a
-			' new empty TagComplex.
-			If TagStack.Count = 1 Then
+			' Exactly the root tag must remain, closed, with no text or escape after it. Empty
+			' input never pushes a tag and ends with a new empty TagComplex.
+			If TagStack.Count = 1 AndAlso (DirectCast(TagStack.Peek, TagComplex).isOpen Or CharacterStack.Count > 0 Or state = 2) Then
+				Throw New TagParserException("Open Tags left.")
+			ElseIf TagStack.Count = 1 Then
 				Dim tag As TagBase = TagStack.Pop
 				If tag.GetType.Equals(GetType(TagComplex)) Then
 					Return DirectCast(tag, TagComplex)

@@ -45,7 +45,8 @@ Partial Friend MustInherit Class ItemDescriptor
     End Function
 
     Public Overrides Function GetHashCode() As Integer
-        Return GetKeyBytes().GetHashCode() + GetKind().GetHashCode()
+        ' Hashes the key bytes' content, which Equals compares, not the array instance.
+        Return BitConverter.ToString(GetKeyBytes()).GetHashCode() Xor GetKind().GetHashCode()
     End Function
 
     Public Overrides Function ToString() As String

@@ -183,7 +183,8 @@ Friend NotInheritable Class LicenseDeviceMonitor
             result = True
             ' The result starts True and is only ever lowered, so one failing descriptor fails the
             ' whole call.
-            For Each p In _items
+            ' Over a copy: HandleDescriptorException removes the failed descriptor from _items.
+            For Each p In _items.ToList()
                 'jede Kapsel füllen
                 Try
                     If p.Load(res, packs) = False Then
@@ -219,7 +220,7 @@ Friend NotInheritable Class LicenseDeviceMonitor
 
         Try
             result = True
-            For Each produkt As ItemDescriptor In _items
+            For Each produkt As ItemDescriptor In _items.ToList()
 
                 Dim q As List(Of RecordKey)
                 q = productKeys.FindAll(Function(pk) pk.Kind = produkt.Kind And pk.Data IsNot Nothing AndAlso ByteArrays.AreEqual(pk.Data, produkt.LicenseData))
@@ -264,7 +265,7 @@ Friend NotInheritable Class LicenseDeviceMonitor
 
         Try
             result = True
-            For Each produkt As ItemDescriptor In _items
+            For Each produkt As ItemDescriptor In _items.ToList()
 
                 Dim q As List(Of Tuple(Of RecordKey, String))
                 q = roleKeys.FindAll(Function(pk) pk.Item1.Kind = produkt.Kind And pk.Item1.Data IsNot Nothing AndAlso ByteArrays.AreEqual(pk.Item1.Data, produkt.LicenseData))
@@ -734,10 +735,15 @@ Friend NotInheritable Class LicenseDeviceMonitor
 
             If faultedDongles Is Nothing = False Then
                 For Each nd In faultedDongles
-                    nd.CreateReport()
+                    ' As for new dongles: one that fails again stays faulted for the next pass.
+                    Try
+                        nd.CreateReport()
 
-                    CurrentLogger().Log(Level.Info, Target.Direkt, 0, Nothing, String.Format(StringTable.GetText(1223363094), nd.GetFeatureId(), nd.Kind.ToDisplayName()), String.Empty, String.Empty, String.Empty)
+                        CurrentLogger().Log(Level.Info, Target.Direkt, 0, Nothing, String.Format(StringTable.GetText(1223363094), nd.GetFeatureId(), nd.Kind.ToDisplayName()), String.Empty, String.Empty, String.Empty)
 
+                    Catch ex As DescriptorException
+
+                    End Try
                 Next nd
             End If
 

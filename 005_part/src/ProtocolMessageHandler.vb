@@ -122,14 +122,14 @@ Friend NotInheritable Class ProtocolMessageHandler
                         response = BuildErrorResponse(StringTable.GetString(1223364946), dispatchError, ProtocolEvents.State.GetCorrespondence)
                     End If
                 Case 36
-                    response = _dispatcher.SetRegistration(sender, ProtocolEvents.State.SetRegistration, failure)
-                    If failure IsNot Nothing Then
-                        response = BuildErrorResponse(StringTable.GetString(1223364894), failure, ProtocolEvents.State.SetRegistration)
+                    response = _dispatcher.SetRegistration(sender, ProtocolEvents.State.SetRegistration, dispatchError)
+                    If dispatchError IsNot Nothing Then
+                        response = BuildErrorResponse(StringTable.GetString(1223364894), dispatchError, ProtocolEvents.State.SetRegistration)
                     End If
                 Case 164
-                    response = _dispatcher.GetAllRegistrations(sender, ProtocolEvents.State.GetAllRegistrations, failure)
-                    If failure IsNot Nothing Then
-                        response = BuildErrorResponse(StringTable.GetString(1223365111), failure, ProtocolEvents.State.GetAllRegistrations)
+                    response = _dispatcher.GetAllRegistrations(sender, ProtocolEvents.State.GetAllRegistrations, dispatchError)
+                    If dispatchError IsNot Nothing Then
+                        response = BuildErrorResponse(StringTable.GetString(1223365111), dispatchError, ProtocolEvents.State.GetAllRegistrations)
                     End If
                 Case 64
                     response = _dispatcher.ReceiveMail(sender, ProtocolEvents.State.ReceiveMail, dispatchError)

@@ -58,6 +58,8 @@ Friend MustInherit Class ProtocolSessionBase(Of T0 As PacketWriterBase(Of T1, T2
 
         Try
             Try
+                ' A failed earlier Open left its handler here.
+                If Handler IsNot Nothing Then Handler.Dispose()
                 Handler = CreateHandler(networkstream)
             Catch ex As Exception
                 Log.Log(Level.Error, Target.File, 0, Nothing, StringTable.axx(1223371321), String.Empty, String.Empty, String.Empty)

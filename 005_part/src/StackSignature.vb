@@ -15,7 +15,7 @@ Friend NotInheritable Class StackSignature
     End Function
 
     Friend Overloads Function Equals(ByVal other As StackSignature) As Boolean Implements IEquatable(Of StackSignature).Equals
-        Return Me.m_frameNames.Equals(other?.m_frameNames)
+        Return other IsNot Nothing AndAlso Me.m_frameNames.SequenceEqual(other.m_frameNames)
     End Function
 
     Private Function BuildFrameNames(ByVal frames As StackFrame()) As String()

@@ -56,6 +56,10 @@ Public NotInheritable Class ProxySettingsControl
     Private Sub SaveButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles SaveButton.Click
         Dim config As Configuration = ConfigurationManager.OpenExeConfiguration(ConfigurationUserLevel.None)
         Dim proxySection As AuthProxyConfig = DirectCast(config.Sections(ConstProductAuthenticationConfiguration), AuthProxyConfig)
+        If proxySection Is Nothing Then
+            MessageBox.Show(ConstErrorLocalFileCorrupt, ConstTitleError, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            Return
+        End If
 
         ' update proxy section
         proxySection.UseProxy = Me._enumLocalizer.ParseProxyState(CStr( _
@@ -63,10 +67,12 @@ Public NotInheritable Class ProxySettingsControl
         proxySection.UseCredentials = Me._enumLocalizer.ParseCredentialsState(CStr( _
           Me.UseCredentialsComboBox.SelectedItem))
         Dim proxyUri As Uri = Nothing
-        If Uri.TryCreate(Me.ProxyUrlTextBox.Text, UriKind.RelativeOrAbsolute, proxyUri) Then
+        ' An address must be absolute; an empty one stays allowed, as for no proxy.
+        If Uri.TryCreate(Me.ProxyUrlTextBox.Text, If(Me.ProxyUrlTextBox.Text.Length = 0, UriKind.Relative, UriKind.Absolute), proxyUri) Then
             proxySection.ProxyURI = proxyUri
         Else
             MessageBox.Show(ConstErrorNotWellFormedURI, ConstTitleError, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            Return
         End If
         proxySection.UserName = Me.UserNameTextBox.Text
         proxySection.Password = ProxyCipher.Encrypt(Me.PasswordTextBox.Text)

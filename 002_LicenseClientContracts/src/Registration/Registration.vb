@@ -73,24 +73,33 @@ Namespace Registration
 		End Function
 
 		''' <summary>
-		''' Every string property and AddressContacts must be non-Nothing here, or this throws
+		''' Hashes what Equals compares: the strings as Option Compare Text does and the contacts by
+		''' content. AddressContacts must be non-Nothing here, or this throws
 		''' NullReferenceException.
 		''' </summary>
 		Public Overloads Overrides Function GetHashCode() As Integer
 			Return _
 				Role.GetHashCode Xor _
-				Company.GetHashCode Xor _
-				Street.GetHashCode Xor _
-				HouseNumber.GetHashCode Xor _
-				CountryShort.GetHashCode Xor _
-				PostCode.GetHashCode Xor _
-				City.GetHashCode Xor _
-				Salutation.GetHashCode Xor _
-				Titel.GetHashCode Xor _
-				FirstName.GetHashCode Xor _
-				FamilyName.GetHashCode Xor _
-				Industry.GetHashCode Xor _
-				AddressContacts.GetHashCode
+				TextHash(Company) Xor _
+				TextHash(Street) Xor _
+				TextHash(HouseNumber) Xor _
+				TextHash(CountryShort) Xor _
+				TextHash(PostCode) Xor _
+				TextHash(City) Xor _
+				TextHash(Salutation) Xor _
+				TextHash(Titel) Xor _
+				TextHash(FirstName) Xor _
+				TextHash(FamilyName) Xor _
+				TextHash(Industry) Xor _
+				AddressContacts.Aggregate(0, Function(hash, contact) hash Xor contact.GetHashCode)
+		End Function
+
+		''' <summary>
+		''' Equal for strings that Option Compare Text finds equal: the current culture, ignoring
+		''' case, kana type and width, with Nothing as "".
+		''' </summary>
+		Friend Shared Function TextHash(value As String) As Integer
+			Return Globalization.CultureInfo.CurrentCulture.CompareInfo.GetHashCode(If(value, String.Empty), Globalization.CompareOptions.IgnoreCase Or Globalization.CompareOptions.IgnoreKanaType Or Globalization.CompareOptions.IgnoreWidth)
 		End Function
 
 #End Region
@@ -163,11 +172,11 @@ Namespace Registration
 		End Function
 
 		''' <summary>
-		''' Import must be non-Nothing here.
+		''' Import is hashed as Option Compare Text compares it.
 		''' </summary>
 		Public Overloads Overrides Function GetHashCode() As Integer
 			Return _
-				Me.Import.GetHashCode + _
+				Registration.TextHash(Me.Import) + _
 				Me.Type.GetHashCode + _
 				Me.Caption.GetHashCode
 		End Function

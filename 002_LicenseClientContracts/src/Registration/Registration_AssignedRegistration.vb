@@ -57,7 +57,7 @@ Namespace Registration
 		Public Overloads Overrides Function GetHashCode() As Integer
 			Return _
 				MyBase.GetHashCode Xor _
-				Me.UserName.GetHashCode Xor _
+				Me.UserName.ToLower.GetHashCode Xor _
 				Me.State.GetHashCode
 		End Function
 
