@@ -5,7 +5,7 @@ Imports LicenseAdapter.Installer
 Imports TCPCommunicator
 Imports TuTNet
 
-' P2: the connection test program (004_My). A CommunicatorServer on a free port of 127.0.0.1
+' P2: the connection test program (ConnectionTest). A CommunicatorServer on a free port of 127.0.0.1
 ' plays the licence client service's side of the test-connection request.
 Public Class ConnectionTestTests
 

@@ -3,7 +3,7 @@ Imports System.Reflection
 Imports System.Runtime.ExceptionServices
 Imports System.Xml.Linq
 
-' P1: the proxy settings program (007_My). The control runs in an AppDomain whose config file is
+' P1: the proxy settings program (ProxySettings). The control runs in an AppDomain whose config file is
 ' that of a copy of ProxySettings.exe, as the program itself reads its own .exe.config. The tests
 ' reach the program late bound and by reflection, as they reference no Windows Forms.
 Public Class ProxySettingsTests
