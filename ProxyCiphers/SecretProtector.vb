@@ -15,7 +15,7 @@ Friend NotInheritable Class SecretProtector
     ''' </summary>
     ''' <param name="val"></param>
     ''' <returns>Encrypted value; throws the encryptor's error on failure.</returns>
-    Friend Function DecryptValue(val As String) As String
+    Friend Function EncryptValue(val As String) As String
         ' Encrypts val as given, with no signature joined, unlike
         ' SymmetricEncryptor.EncryptToString. Errors are thrown here instead of being returned.
         Dim serr As CryptoException = Nothing
@@ -24,7 +24,7 @@ Friend NotInheritable Class SecretProtector
             Throw serr
         End If
 
-        Return TextCodec.dj(encrypted)
+        Return TextCodec.ToBase64(encrypted)
     End Function
 
     ''' <summary>
