@@ -8,24 +8,24 @@ Imports System.Security.Cryptography
 Friend NotInheritable Class SymmetricDecryptor
     Implements DecryptorBase
 
-    Private al As SymmetricAlgorithm
+    Private algorithm As SymmetricAlgorithm
     Private signer As IKeyVerifier
 
-    Friend Sub New(al As SymmetricAlgorithm, signer As IKeyVerifier)
-        Me.al = al
+    Friend Sub New(algorithm As SymmetricAlgorithm, signer As IKeyVerifier)
+        Me.algorithm = algorithm
         Me.signer = signer
     End Sub
 
     Friend Function DecryptAndVerify(val As String, ByRef serr As CryptoException) As String
         Dim fromDecrypter As String = Me.DecryptText(val, serr)
 
-        ' When decryption fails, fromDecrypter is Nothing and serr is set, so 226 returns Nothing.
+        ' When decryption fails, fromDecrypter is Nothing and serr is set, so Nothing is returned.
         If (fromDecrypter IsNot Nothing) Then
-            Dim tup As Tuple(Of String, String) = DelimitedText.SplitOnce(signer.bx(), fromDecrypter, serr)
+            Dim tup As Tuple(Of String, String) = DelimitedText.SplitOnce(signer.Separator(), fromDecrypter, serr)
             If (tup IsNot Nothing) Then
                 ' Checks the signature in Item1 against the value in Item2. Only Item2 is
                 ' returned.
-                Dim isValid As Boolean = signer.bx(tup.Item2, tup.Item1)
+                Dim isValid As Boolean = signer.VerifySignature(tup.Item2, tup.Item1)
                 If (isValid) Then
                     Return tup.Item2
                 Else
@@ -44,15 +44,15 @@ Friend NotInheritable Class SymmetricDecryptor
     Friend Function DecryptText(val As String, ByRef serr As CryptoException) As String
         Try
             ' This runs inside Try, so malformed input text ends up as a CryptoException in serr.
-            Dim fromEncrypt As Byte() = TextCodec.dj(val)
+            Dim fromEncrypt As Byte() = TextCodec.FromBase64(val)
             Dim plaintext As String = String.Empty
 
             Using ms As New MemoryStream(fromEncrypt)
                 ' A wrong key, wrong IV or bad padding surfaces here as a CryptographicException.
-                Using cs As New CryptoStream(ms, al.CreateDecryptor(), CryptoStreamMode.Read)
+                Using cs As New CryptoStream(ms, algorithm.CreateDecryptor(), CryptoStreamMode.Read)
                     ' The encoding must match the one EncryptToBytes used to turn the text into
                     ' bytes.
-                    Using sr As New StreamReader(cs, TextCodec.di())
+                    Using sr As New StreamReader(cs, TextCodec.GetEncoding())
                         plaintext = sr.ReadToEnd()
                     End Using
                 End Using

@@ -12,20 +12,20 @@ Friend NotInheritable Class SymmetricEncryptor
     ''' <summary>
     ''' The key and IV must match those of the SymmetricDecryptor, or decryption fails.
     ''' </summary>
-    Private al As SymmetricAlgorithm
+    Private algorithm As SymmetricAlgorithm
 
-    Friend Sub New(al As SymmetricAlgorithm, signer As IKeyResolver)
-        Me.al = al
+    Friend Sub New(algorithm As SymmetricAlgorithm, signer As IKeyResolver)
+        Me.algorithm = algorithm
         Me.signer = signer
     End Sub
 
     Friend Function EncryptToString(val As String, ByRef serr As CryptoException) As String
-        ' The plain text is signer.bw(val), separator, val. DecryptAndVerify splits at
-        ' signer.bx(), which must be the same character, and the signature must not contain it.
-        Dim encrypted As Byte() = Me.EncryptToBytes(DelimitedText.JoinWithSeparator(signer.bw(), signer.bw(val), val), serr)
+        ' The plain text is signer.ComputeSignature(val), separator, val. DecryptAndVerify splits at
+        ' signer.Separator(), which must be the same character, and the signature must not contain it.
+        Dim encrypted As Byte() = Me.EncryptToBytes(DelimitedText.JoinWithSeparator(signer.Separator(), signer.ComputeSignature(val), val), serr)
         ' On failure serr is already set, and Nothing is returned.
         If (encrypted IsNot Nothing) Then
-            Return TextCodec.dj(encrypted)
+            Return TextCodec.ToBase64(encrypted)
         End If
 
         Return Nothing
@@ -34,10 +34,10 @@ Friend NotInheritable Class SymmetricEncryptor
     Friend Function EncryptToBytes(val As String, ByRef serr As CryptoException) As Byte()
         Try
             Using ms As New MemoryStream
-                Using encryptor As New CryptoStream(ms, al.CreateEncryptor, CryptoStreamMode.Write)
-                    ' This byte encoding must match the TextCodec.di() reader encoding in
+                Using encryptor As New CryptoStream(ms, algorithm.CreateEncryptor, CryptoStreamMode.Write)
+                    ' This byte encoding must match the TextCodec.GetEncoding() reader encoding in
                     ' DecryptText.
-                    Dim input As Byte() = TextCodec.di(val)
+                    Dim input As Byte() = TextCodec.GetBytes(val)
                     encryptor.Write(input, 0, input.Length)
                     ' This writes the final padded block before ms is read.
                     encryptor.FlushFinalBlock()
