@@ -4,7 +4,7 @@ Imports System.Threading
 Imports TuTNet
 Imports TCPCommunicator
 
-' L1: TuTNet's CommunicatorServer and CommunicatorClient over TCPCommunicator on 127.0.0.1.
+' TuTNet's CommunicatorServer and CommunicatorClient over TCPCommunicator on 127.0.0.1.
 Public Class TuTNetTests
 
     Private Class TestRequest
