@@ -69,7 +69,7 @@ Public MustInherit Class MessageObject
     ''' 4.
     ''' </summary>
     Friend Shared Function IsValidFlagLength(ByVal flagLength As Integer, ByRef validationError As Exception) As Boolean
-        If flagLength >= 0 And flagLength <= 255 Then
+        If flagLength >= Byte.MinValue And flagLength <= Byte.MaxValue Then
             Return True
         Else
             validationError = New Exception(String.Format(My.Resources.Illegal_Value_For_FlagSize, Byte.MinValue.ToString,
