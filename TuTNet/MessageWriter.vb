@@ -48,8 +48,8 @@ Public Class MessageWriter
         Else
             totalMsg = New Byte(2 + bytesSize.Count + bytesPayLoad.Count - 1) {}
         End If
-        totalMsg(0) = Convert.ToByte(message.OuterType)
-        totalMsg(1) = Convert.ToByte(message.InnerType)
+        totalMsg(0) = message.OuterType
+        totalMsg(1) = message.InnerType
         Array.Copy(bytesSize, 0, totalMsg, 2 + nrOfFlagBytes, bytesSize.Count)
         Array.Copy(bytesPayLoad, 0, totalMsg, 2 + nrOfFlagBytes + bytesSize.Count, bytesPayLoad.Count)
 
