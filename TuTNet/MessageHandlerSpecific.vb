@@ -154,8 +154,8 @@ Public MustInherit Class MessageHandlerSpecific
         Try
             Return reader.ReadRequired(flagLength)
         Catch ex As ByteReaderException
-            Dim err1 As MessageHandlerException = BuildReadException(reader.GetStream())
-            lastError = New MessageHandlerAggregateException(My.Resources.No_FlagBytes_Received_In_Time, ex, err1)
+            Dim closeError As MessageHandlerException = BuildReadException(reader.GetStream())
+            lastError = New MessageHandlerAggregateException(My.Resources.No_FlagBytes_Received_In_Time, ex, closeError)
             response = CreateErrorResponse(lastError.Message, lastError)
             Return Nothing
         End Try
@@ -164,14 +164,14 @@ Public MustInherit Class MessageHandlerSpecific
     Private Function ConsumeDataLength(ByRef length As Integer, ByVal reader As ByteReaderBase, ByRef response As ErrorResponse, ByRef lastError As Exception) As Boolean
         Try
             If Not reader.TryReadInt32(length) Then
-                Dim ex1 As MessageHandlerException = BuildReadException(reader.GetStream())
-                lastError = New MessageHandlerException(My.Resources.Disconnect_During_DataSize_Read_MsgData_Discarded, ex1)
+                Dim closeError As MessageHandlerException = BuildReadException(reader.GetStream())
+                lastError = New MessageHandlerException(My.Resources.Disconnect_During_DataSize_Read_MsgData_Discarded, closeError)
                 response = CreateErrorResponse(lastError.Message, lastError)
                 Return False
             End If
         Catch ex As ByteReaderException
-            Dim err1 As MessageHandlerException = BuildReadException(reader.GetStream())
-            lastError = New MessageHandlerAggregateException(My.Resources.Disconnect_During_Read_MsgData, ex, err1)
+            Dim closeError As MessageHandlerException = BuildReadException(reader.GetStream())
+            lastError = New MessageHandlerAggregateException(My.Resources.Disconnect_During_Read_MsgData, ex, closeError)
             response = CreateErrorResponse(lastError.Message, lastError)
             Return False
         End Try
@@ -179,9 +179,9 @@ Public MustInherit Class MessageHandlerSpecific
         ' MaxMsgLength counts payload bytes, not characters: 1048576 bytes is 524288 UTF-16
         ' characters.
         If length > MaxMsgLength Then
-            Dim exf As MessageHandlerException = BuildReadException(reader.GetStream())
+            Dim closeError As MessageHandlerException = BuildReadException(reader.GetStream())
             lastError = New MessageHandlerException(String.Format(My.Resources.DataSize_LargerThanMaxLengthMsgDisc,
-                                                          length, MaxMsgLength), exf)
+                                                          length, MaxMsgLength), closeError)
             response = CreateErrorResponse(lastError.Message, lastError)
             Return False
         End If
@@ -194,8 +194,8 @@ Public MustInherit Class MessageHandlerSpecific
         Try
             bytesData = reader.ReadRequired(length)
         Catch ex As ByteReaderException
-            Dim err1 As MessageHandlerException = BuildReadException(reader.GetStream())
-            lastError = New MessageHandlerAggregateException(My.Resources.Disconnect_During_MsgData_Read, ex, err1)
+            Dim closeError As MessageHandlerException = BuildReadException(reader.GetStream())
+            lastError = New MessageHandlerAggregateException(My.Resources.Disconnect_During_MsgData_Read, ex, closeError)
             response = CreateErrorResponse(lastError.Message, lastError)
             Return Nothing
         End Try
@@ -254,7 +254,7 @@ Public MustInherit Class MessageHandlerSpecific
     ''' <summary>
     ''' Does not throw itself. It hands the exception to the callback given to the constructor.
     ''' </summary>
-    Protected Sub ThrowException(ByVal ex As Exception)
+    Protected Sub ReportException(ByVal ex As Exception)
         _On_HandleException.Invoke(ex)
     End Sub
 End Class
