@@ -52,40 +52,40 @@ Public Class MessageHandlerGeneral
             Dim err As ErrorResponse = Nothing
             ' The outer type byte comes first on the wire. On failure err is set and the stream is
             ' already closed.
-            Dim mh As MessageHandlerSpecific = ConsumeReceivedMessageAndMapToSpecificHandler(reader, err, lastError)
+            Dim handler As MessageHandlerSpecific = ConsumeReceivedMessageAndMapToSpecificHandler(reader, err, lastError)
             If err IsNot Nothing Then
                 Return err
             End If
 
-            Dim type As Byte = 0
+            Dim innerType As Byte = 0
             Try
                 ' The second byte is the inner type: 0 request, 1 response, 255 error.
-                type = reader.ReadSingleByte()
+                innerType = reader.ReadSingleByte()
             Catch ex As ByteReaderException
-                Dim er As MessageHandlerException = BuildReadException(stream)
-                lastError = New MessageHandlerAggregateException(My.Resources.MsgHndGen_ByteReaderEx_And_MessageHndEx, ex, er)
+                Dim closeError As MessageHandlerException = BuildReadException(stream)
+                lastError = New MessageHandlerAggregateException(My.Resources.MsgHndGen_ByteReaderEx_And_MessageHndEx, ex, closeError)
                 Return CreateErrorResponse(lastError.Message, lastError)
             End Try
 
             ' Check if read type identifier is valid
-            If Not validMessageTypes.Contains(type) Then
-                Dim err2 As MessageHandlerException = BuildReadException(stream)
-                lastError = New MessageHandlerException(String.Format(My.Resources.MsgHndGen_No_Handler_With_Type, type), err2)
+            If Not validMessageTypes.Contains(innerType) Then
+                Dim closeError As MessageHandlerException = BuildReadException(stream)
+                lastError = New MessageHandlerException(String.Format(My.Resources.MsgHndGen_No_Handler_With_Type, innerType), closeError)
                 Return CreateErrorResponse(lastError.Message, lastError)
             End If
 
             ' A value allowed by validMessageTypes that is not 0, 1 or 255 still lands in Case
             ' Else and is discarded.
-            Select Case type
+            Select Case innerType
                 Case 0
-                    Return mh.ProcessRequest(reader, lastError)
+                    Return handler.ProcessRequest(reader, lastError)
                 Case 1
-                    Return mh.ProcessResponse(reader, lastError)
+                    Return handler.ProcessResponse(reader, lastError)
                 Case 255
-                    Return mh.ProcessError(reader, lastError)
+                    Return handler.ProcessError(reader, lastError)
                 Case Else
-                    Dim err3 As MessageHandlerException = BuildReadException(stream)
-                    lastError = New MessageHandlerException(String.Format(My.Resources.MsgHndGen_Illegal_Type_Message_Discarded, type), err3)
+                    Dim closeError As MessageHandlerException = BuildReadException(stream)
+                    lastError = New MessageHandlerException(String.Format(My.Resources.MsgHndGen_Illegal_Type_Message_Discarded, innerType), closeError)
                     Return CreateErrorResponse(lastError.Message, lastError)
             End Select
         Catch gex As Exception
@@ -98,24 +98,24 @@ Public Class MessageHandlerGeneral
     End Function
 
     Private Function ConsumeReceivedMessageAndMapToSpecificHandler(ByVal reader As ByteReaderBase, ByRef response As ErrorResponse, ByRef lastError As Exception) As MessageHandlerSpecific
-        Dim t As Byte = 0
+        Dim outerType As Byte = 0
         Try
-            t = reader.ReadSingleByte()
+            outerType = reader.ReadSingleByte()
         Catch ex As ByteReaderException
-            Dim err As MessageHandlerException = BuildReadException(reader.GetStream())
-            lastError = New MessageHandlerAggregateException(My.Resources.No_Mapped_SpecificHandler, ex, err)
+            Dim closeError As MessageHandlerException = BuildReadException(reader.GetStream())
+            lastError = New MessageHandlerAggregateException(My.Resources.No_Mapped_SpecificHandler, ex, closeError)
             response = CreateErrorResponse(lastError.Message, lastError)
             Return Nothing
         End Try
 
-        Dim sh As MessageHandlerSpecific = Nothing
-        If specificHandlers.TryGetValue(t, sh) Then
-            Return sh
+        Dim handler As MessageHandlerSpecific = Nothing
+        If specificHandlers.TryGetValue(outerType, handler) Then
+            Return handler
         Else
             lastError = BuildReadException(reader.GetStream())
             ' An unknown outer type answers with a server error response built directly, not
             ' through the factory. lastError then carries only the close diagnostic.
-            response = New TuTNet_ServerErrorResponse(String.Format(My.Resources.Type_Not_In_SpecificHandlerDictionary, t.ToString))
+            response = New TuTNet_ServerErrorResponse(String.Format(My.Resources.Type_Not_In_SpecificHandlerDictionary, outerType.ToString))
             Return Nothing
         End If
     End Function
