@@ -6,16 +6,16 @@ Public Module FlagConverter
     ''' </summary>
     Public Function GetBytes(ByVal flags As Boolean(), flagLength As Integer) As Byte()
         Dim result As Byte() = New Byte(flagLength - 1) {}
-        Dim bArr As New BitArray(flags)
-        Dim bArr2 As New BitArray(flagLength * 8, False)
+        Dim flagBits As New BitArray(flags)
+        Dim resultBits As New BitArray(flagLength * 8, False)
 
-        FlagConverter_Merge(bArr2, bArr)
-        bArr2.CopyTo(result, 0)
+        Merge(resultBits, flagBits)
+        resultBits.CopyTo(result, 0)
 
         Return result
     End Function
 
-    Private Sub FlagConverter_Merge(ByRef source As BitArray, modifier As BitArray)
+    Private Sub Merge(ByRef source As BitArray, modifier As BitArray)
         For i As Integer = 0 To Math.Min(source.Length, modifier.Length) - 1
             source.[Set](i, source.[Get](i) Or modifier.[Get](i))
         Next
