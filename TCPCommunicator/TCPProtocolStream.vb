@@ -16,7 +16,7 @@ Public Class TCPProtocolStream
         closed = False
     End Sub
 
-    Public ReadOnly Property isClosed As Boolean
+    Public ReadOnly Property IsClosed As Boolean
         Get
             Return closed
         End Get
