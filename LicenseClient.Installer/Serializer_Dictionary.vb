@@ -74,11 +74,11 @@ Friend Class Serializer_Dictionary_Backend(Of TKey, KeyTagType As TagBase, TValu
 
 
     ''' <summary>
-    ''' dick must not be Nothing. Pairs are written in the dictionary's enumeration order.
+    ''' items must not be Nothing. Pairs are written in the dictionary's enumeration order.
     ''' </summary>
-    Friend Function ToTag(dick As Dictionary(Of TKey, TValue)) As TagComplex Implements IWriteOnlySerializerGeneric(Of Dictionary(Of TKey, TValue), TagComplex).ToTag
+    Friend Function ToTag(items As Dictionary(Of TKey, TValue)) As TagComplex Implements IWriteOnlySerializerGeneric(Of Dictionary(Of TKey, TValue), TagComplex).ToTag
         Dim result As New List(Of TagBase)
-        For Each kvp In dick
+        For Each kvp In items
             result.Add(_KeySerializer.ToTag(kvp.Key))
             result.Add(_ValueSerializer.ToTag(kvp.Value))
         Next
