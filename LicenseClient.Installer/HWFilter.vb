@@ -213,8 +213,8 @@ Friend Class HWFilter
     ''' </summary>
     Private Shared Function GenerateHash(msg As String) As String
         Try
-            Using sha1 As SHA512Cng = New SHA512Cng()
-                Return Convert.ToBase64String(sha1.ComputeHash(Encoding.Unicode.GetBytes(msg)))
+            Using hasher As SHA512Cng = New SHA512Cng()
+                Return Convert.ToBase64String(hasher.ComputeHash(Encoding.Unicode.GetBytes(msg)))
             End Using
         Catch ex As Exception
             Throw New Exception("Unexpected Exception Fingerprinter.", ex)
