@@ -198,10 +198,10 @@ Friend Class HWFilter
 
     Private Function FindGroup(Of CG As ComponentGroup_Base)(rawGroup As CG(), groupName As String) As CG
         Dim fingerprintgroup_list = New List(Of CG)(rawGroup)
-        Dim group_index As CG = fingerprintgroup_list.Find(Function(x) x.Name = groupName)
+        Dim foundGroup As CG = fingerprintgroup_list.Find(Function(x) x.Name = groupName)
 
-        If group_index IsNot Nothing Then
-            Return group_index
+        If foundGroup IsNot Nothing Then
+            Return foundGroup
         Else
             Throw New FingerprintException(String.Format("Group {0} not found.", groupName))
         End If
