@@ -38,9 +38,9 @@ Friend Class FileScanner
 
         ' Item1 supplies the group name after the prefix and Item2 the path whose version is read.
         For Each element In filter
-            Dim gaebOfficeservice As ComponentGroup_StaticKeys = New ComponentGroup_StaticKeys(String.Format("{0}{1}", prefix, element.Item1))
-            gaebOfficeservice.GenerateComponent.Add("Version", Me.ReadVersion(element.Item2))
-            result.Add(gaebOfficeservice)
+            Dim fileGroup As ComponentGroup_StaticKeys = New ComponentGroup_StaticKeys(String.Format("{0}{1}", prefix, element.Item1))
+            fileGroup.GenerateComponent.Add("Version", Me.ReadVersion(element.Item2))
+            result.Add(fileGroup)
         Next
         Return result.ToArray
     End Function
