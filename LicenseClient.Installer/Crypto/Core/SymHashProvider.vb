@@ -19,7 +19,7 @@ Namespace Crypto.Core
 
         Friend ReadOnly Property IHashWriter_TransportSeparator As Char Implements IHashWriter.TransportSeparator
             Get
-                Return DirectCast(_Hasher, IHashWriter).TransportSeparator
+                Return _Hasher.TransportSeparator
             End Get
         End Property
 
