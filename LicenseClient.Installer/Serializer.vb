@@ -33,7 +33,7 @@ Friend MustInherit Class Serializer(Of T)
             Return New TagComplex
         End If
     End Function
-    Private Function ToTag_RS(item As T) As TagComplex Implements IWriteOnlySerializerGeneric(Of T, TagComplex).ToTag
+    Private Function ToTag_S(item As T) As TagComplex Implements IWriteOnlySerializerGeneric(Of T, TagComplex).ToTag
         Return ToTag(item)
     End Function
 #End Region
