@@ -198,10 +198,10 @@ Friend Class HWFilter
 
     Private Function FindGroup(Of CG As ComponentGroup_Base)(rawGroup As CG(), groupName As String) As CG
         Dim fingerprintgroup_list = New List(Of CG)(rawGroup)
-        Dim group_index As CG = fingerprintgroup_list.Find(Function(x) x.Name = groupName)
+        Dim foundGroup As CG = fingerprintgroup_list.Find(Function(x) x.Name = groupName)
 
-        If group_index IsNot Nothing Then
-            Return group_index
+        If foundGroup IsNot Nothing Then
+            Return foundGroup
         Else
             Throw New FingerprintException(String.Format("Group {0} not found.", groupName))
         End If
@@ -213,8 +213,8 @@ Friend Class HWFilter
     ''' </summary>
     Private Shared Function GenerateHash(msg As String) As String
         Try
-            Using sha1 As SHA512Cng = New SHA512Cng()
-                Return Convert.ToBase64String(sha1.ComputeHash(Encoding.Unicode.GetBytes(msg)))
+            Using hasher As SHA512Cng = New SHA512Cng()
+                Return Convert.ToBase64String(hasher.ComputeHash(Encoding.Unicode.GetBytes(msg)))
             End Using
         Catch ex As Exception
             Throw New Exception("Unexpected Exception Fingerprinter.", ex)
