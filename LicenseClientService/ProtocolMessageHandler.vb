@@ -9,7 +9,7 @@ Friend NotInheritable Class ProtocolMessageHandler
     Private _dispatcher As MessageDispatcher
 
     Friend Sub New(logger As TuTLogger.Logger, handlerId As Integer, dispatcher As MessageDispatcher)
-        MyBase.New(CByte(64), 1, 1, 1, handlerId, Nothing)
+        MyBase.New(64, 1, 1, 1, handlerId, Nothing)
         ' Exceptions the base reports outside the handlers are only logged.
         _On_HandleException = New TuTNet.MessageHandlerSpecific.MsgHandler_HandleException(AddressOf OnHandleException)
         _logger = logger.CreateSubLogger(StringTable.GetString(1223365775), 0)
@@ -31,7 +31,7 @@ Friend NotInheritable Class ProtocolMessageHandler
             ' 128.
             Dim flag As Byte = request.Flags(0)
             Select Case flag
-                Case 1
+                Case ProtocolEvents.State.Logon
                     ' In every case, a set dispatchError replaces whatever the dispatcher returned
                     ' with an error reply, so a partial response is discarded. Only one case runs
                     ' per call, so sharing dispatchError is safe.
@@ -39,129 +39,129 @@ Friend NotInheritable Class ProtocolMessageHandler
                     If dispatchError IsNot Nothing Then
                         response = BuildErrorResponse(StringTable.GetString(1223366504), dispatchError, ProtocolEvents.State.Logon)
                     End If
-                Case 129
+                Case ProtocolEvents.State.Logon_Offline
                     response = _dispatcher.HandleLogonOffline(sender, stream, dispatchError)
                     If dispatchError IsNot Nothing Then
                         response = BuildErrorResponse(StringTable.GetString(1223366485), dispatchError, ProtocolEvents.State.Logon_Offline)
                     End If
-                Case 10
+                Case ProtocolEvents.State.GetBindingpoints
                     response = _dispatcher.GetBindingpoints(sender, ProtocolEvents.State.GetBindingpoints, dispatchError)
                     If dispatchError IsNot Nothing Then
                         response = BuildErrorResponse(StringTable.GetString(1223366428), dispatchError, ProtocolEvents.State.GetBindingpoints)
                     End If
-                Case 11
+                Case ProtocolEvents.State.UpdateBindingpoints
                     response = _dispatcher.UpdateBindingpoints(sender, ProtocolEvents.State.UpdateBindingpoints, dispatchError)
                     If dispatchError IsNot Nothing Then
                         response = BuildErrorResponse(StringTable.GetString(1223366601), dispatchError, ProtocolEvents.State.UpdateBindingpoints)
                     End If
-                Case 8
+                Case ProtocolEvents.State.GetStatus
                     response = _dispatcher.GetStatus(sender, dispatchError)
                     If dispatchError IsNot Nothing Then
                         response = BuildErrorResponse(StringTable.GetString(1223366580), dispatchError, ProtocolEvents.State.GetStatus)
                     End If
-                Case 9
+                Case ProtocolEvents.State.GetServices
                     response = _dispatcher.GetServices(sender, dispatchError)
                     If dispatchError IsNot Nothing Then
                         response = BuildErrorResponse(StringTable.GetString(1223366268), dispatchError, ProtocolEvents.State.GetServices)
                     End If
-                Case 4
+                Case ProtocolEvents.State.GetLicenses
                     response = _dispatcher.GetLicenses(sender, dispatchError)
                     If dispatchError IsNot Nothing Then
                         response = BuildErrorResponse(StringTable.GetString(1223366189), dispatchError, ProtocolEvents.State.GetLicenses)
                     End If
-                Case 5
+                Case ProtocolEvents.State.ReleaseLicenses
                     response = _dispatcher.ReleaseLicenses(sender, dispatchError)
                     If dispatchError IsNot Nothing Then
                         response = BuildErrorResponse(StringTable.GetString(1223366169), dispatchError, ProtocolEvents.State.ReleaseLicenses)
                     End If
-                Case 16
+                Case ProtocolEvents.State.RequestActivation
                     ' The activation cases share one message text but pass their own state, so
                     ' each reply still identifies its request.
                     response = _dispatcher.RequestActivation(sender, ProtocolEvents.State.RequestActivation, dispatchError)
                     If dispatchError IsNot Nothing Then
                         response = BuildErrorResponse(StringTable.GetString(1223366342), dispatchError, ProtocolEvents.State.RequestActivation)
                     End If
-                Case 144
+                Case ProtocolEvents.State.RequestActivation_Offline
                     response = _dispatcher.RequestActivationOffline(sender, ProtocolEvents.State.RequestActivation_Offline, dispatchError)
                     If dispatchError IsNot Nothing Then
                         response = BuildErrorResponse(StringTable.GetString(1223366342), dispatchError, ProtocolEvents.State.RequestActivation_Offline)
                     End If
-                Case 17
+                Case ProtocolEvents.State.ConfirmActivation
                     response = _dispatcher.ConfirmActivation(sender, ProtocolEvents.State.ConfirmActivation, dispatchError)
                     If dispatchError IsNot Nothing Then
                         response = BuildErrorResponse(StringTable.GetString(1223366342), dispatchError, ProtocolEvents.State.ConfirmActivation)
                     End If
-                Case 145
+                Case ProtocolEvents.State.ConfirmActivation_Offline
                     response = _dispatcher.ConfirmActivationOffline(sender, ProtocolEvents.State.ConfirmActivation_Offline, dispatchError)
                     If dispatchError IsNot Nothing Then
                         response = BuildErrorResponse(StringTable.GetString(1223366342), dispatchError, ProtocolEvents.State.ConfirmActivation_Offline)
                     End If
-                Case 18
+                Case ProtocolEvents.State.UpdateActivation
                     response = _dispatcher.UpdateActivation(sender, ProtocolEvents.State.UpdateActivation, dispatchError)
                     If dispatchError IsNot Nothing Then
                         response = BuildErrorResponse(StringTable.GetString(1223366342), dispatchError, ProtocolEvents.State.UpdateActivation)
                     End If
-                Case 19
+                Case ProtocolEvents.State.DeleteActivation
                     response = _dispatcher.DeleteActivation(sender, ProtocolEvents.State.DeleteActivation, dispatchError)
                     If dispatchError IsNot Nothing Then
                         response = BuildErrorResponse(StringTable.GetString(1223366320), dispatchError, ProtocolEvents.State.DeleteActivation)
                     End If
-                Case 147
+                Case ProtocolEvents.State.DeleteActivation_Offline
                     response = _dispatcher.DeleteActivationOffline(sender, ProtocolEvents.State.DeleteActivation_Offline, dispatchError)
                     If dispatchError IsNot Nothing Then
                         response = BuildErrorResponse(StringTable.GetString(1223366320), dispatchError, ProtocolEvents.State.DeleteActivation_Offline)
                     End If
-                Case 20
+                Case ProtocolEvents.State.KeepAlive
                     response = _dispatcher.KeepAlive(sender, ProtocolEvents.State.KeepAlive, dispatchError)
                     If dispatchError IsNot Nothing Then
                         response = BuildErrorResponse(StringTable.GetString(1223364960), dispatchError, ProtocolEvents.State.KeepAlive)
                     End If
-                Case 32
+                Case ProtocolEvents.State.GetCorrespondence
                     response = _dispatcher.GetCorrespondence(sender, ProtocolEvents.State.GetCorrespondence, dispatchError)
                     If dispatchError IsNot Nothing Then
                         response = BuildErrorResponse(StringTable.GetString(1223364946), dispatchError, ProtocolEvents.State.GetCorrespondence)
                     End If
-                Case 36
+                Case ProtocolEvents.State.SetRegistration
                     response = _dispatcher.SetRegistration(sender, ProtocolEvents.State.SetRegistration, dispatchError)
                     If dispatchError IsNot Nothing Then
                         response = BuildErrorResponse(StringTable.GetString(1223364894), dispatchError, ProtocolEvents.State.SetRegistration)
                     End If
-                Case 164
+                Case ProtocolEvents.State.GetAllRegistrations
                     response = _dispatcher.GetAllRegistrations(sender, ProtocolEvents.State.GetAllRegistrations, dispatchError)
                     If dispatchError IsNot Nothing Then
                         response = BuildErrorResponse(StringTable.GetString(1223365111), dispatchError, ProtocolEvents.State.GetAllRegistrations)
                     End If
-                Case 64
+                Case ProtocolEvents.State.ReceiveMail
                     response = _dispatcher.ReceiveMail(sender, ProtocolEvents.State.ReceiveMail, dispatchError)
                     If dispatchError IsNot Nothing Then
                         response = BuildErrorResponse(StringTable.GetString(1223365053), dispatchError, ProtocolEvents.State.ReceiveMail)
                     End If
-                Case 21
+                Case ProtocolEvents.State.FullSync
                     response = _dispatcher.FullSync(sender, ProtocolEvents.State.FullSync, dispatchError)
                     If dispatchError IsNot Nothing Then
                         response = BuildErrorResponse(StringTable.GetString(1223365010), dispatchError, ProtocolEvents.State.FullSync)
                     End If
-                Case 149
+                Case ProtocolEvents.State.FullSync_Offline
                     response = _dispatcher.FullSyncOffline(sender, ProtocolEvents.State.FullSync_Offline, dispatchError)
                     If dispatchError IsNot Nothing Then
                         response = BuildErrorResponse(StringTable.GetString(1223364691), dispatchError, ProtocolEvents.State.FullSync_Offline)
                     End If
-                Case 22
+                Case ProtocolEvents.State.TestConnection
                     response = _dispatcher.TestConnection(sender, ProtocolEvents.State.TestConnection, dispatchError)
                     If dispatchError IsNot Nothing Then
                         response = BuildErrorResponse(StringTable.GetString(1223364837), dispatchError, ProtocolEvents.State.TestConnection)
                     End If
-                Case 23
+                Case ProtocolEvents.State.Installation
                     response = _dispatcher.Installation(sender, ProtocolEvents.State.Installation, dispatchError)
                     If dispatchError IsNot Nothing Then
                         response = BuildErrorResponse(StringTable.GetString(1223364820), dispatchError, ProtocolEvents.State.Installation)
                     End If
-                Case 24
+                Case ProtocolEvents.State.InitDongles
                     response = _dispatcher.InitDongles(sender, ProtocolEvents.State.InitDongles, dispatchError)
                     If dispatchError IsNot Nothing Then
                         response = BuildErrorResponse(StringTable.GetString(1223364759), dispatchError, ProtocolEvents.State.InitDongles)
                     End If
-                Case 38
+                Case ProtocolEvents.State.GetPCInfo
                     response = _dispatcher.GetPCInfo(sender, ProtocolEvents.State.GetPCInfo, dispatchError)
                     If dispatchError IsNot Nothing Then
                         response = BuildErrorResponse(StringTable.GetString(1223365440), dispatchError, ProtocolEvents.State.GetPCInfo)
