@@ -20,12 +20,12 @@ Friend NotInheritable Class ProtocolMessageHandler
     ''' Errors inside the Try produce an error response instead of propagating: dispatcher errors,
     ''' unknown flags, and exceptions while parsing or dispatching.
     ''' </summary>
-    Protected Overrides Function HandleRequest(data As Byte(), sender As String, ByRef stream As TuTNet.Contracts.BaseProtocolStream, ByRef failure As Exception) As TuTNet.ResponseBase
+    Protected Overrides Function HandleRequest(flags As Byte(), sender As String, ByRef stream As TuTNet.Contracts.BaseProtocolStream, ByRef failure As Exception) As TuTNet.ResponseBase
         Dim dispatchError As Exception = Nothing
         Dim response As TuTNet.ResponseBase = Nothing
         Dim request As CommandRequest = Nothing
         Try
-            request = New CommandRequest(sender, data, stream)
+            request = New CommandRequest(sender, flags, stream)
             ' Only the first flag byte selects the handler. Each offline flag is its online flag
             ' plus 128: 129 = 1 + 128, 144 = 16 + 128, 145 = 17 + 128, 147 = 19 + 128, 149 = 21 +
             ' 128.
@@ -189,7 +189,7 @@ Friend NotInheritable Class ProtocolMessageHandler
     ''' This handler only serves requests. A response message is rejected with an error reply and
     ''' failure is set.
     ''' </summary>
-    Protected Overrides Function HandleResponse(data As Byte(), sender As String, ByRef stream As TuTNet.Contracts.BaseProtocolStream, ByRef failure As Exception) As TuTNet.ResponseBase
+    Protected Overrides Function HandleResponse(flags As Byte(), sender As String, ByRef stream As TuTNet.Contracts.BaseProtocolStream, ByRef failure As Exception) As TuTNet.ResponseBase
         failure = New NotImplementedException(StringTable.GetString(1223365545))
         _logger.Log(TuTLogger.Level.Error, TuTLogger.Target.File, 1, failure, StringTable.GetString(1223365244), String.Empty, String.Empty, String.Empty)
         Return CreateErrorResponse(failure.Message, failure)
@@ -198,7 +198,7 @@ Friend NotInheritable Class ProtocolMessageHandler
     ''' <summary>
     ''' Error messages are rejected the same way as responses.
     ''' </summary>
-    Protected Overrides Function HandleError(data As Byte(), sender As String, ByRef failure As Exception) As TuTNet.ResponseBase
+    Protected Overrides Function HandleError(flags As Byte(), sender As String, ByRef failure As Exception) As TuTNet.ResponseBase
         failure = New NotImplementedException(StringTable.GetString(1223365205))
         _logger.Log(TuTLogger.Level.Error, TuTLogger.Target.File, 1, failure, StringTable.GetString(1223365357), String.Empty, String.Empty, String.Empty)
         Return CreateErrorResponse(failure.Message, failure)
