@@ -1,7 +1,7 @@
 ''' <summary>
 ''' The request flags ProtocolMessageHandler serves (outer type 64); replies carry them as their one
-''' flag byte. Offline flags are their online flag plus 128. Same values as 003's
-''' ActivationMessageCodes.State.
+''' flag byte. Offline flags are their online flag plus 128. Same values as
+''' LicenseAdapter.Installer's ActivationMessageCodes.State.
 ''' </summary>
 Friend Module ProtocolEvents
     Friend Enum State As Byte

@@ -5,7 +5,7 @@ Namespace LicenseClient.Core
     ''' <summary>
     ''' The licence client service. OnStart builds a ClientBootstrapper (config, host check, engine)
     ''' and starts it, OnStop stops it, custom command 128 asks it for the licence state. What
-    ''' happens is written to the service's EventLog; the console runner (008) calls the Pub_
+    ''' happens is written to the service's EventLog; the console runner (LicenseClientRunner) calls the Pub_
     ''' members and echoes the log.
     ''' </summary>
     Public Class Service1

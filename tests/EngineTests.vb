@@ -4,7 +4,7 @@ Imports LicenseClient.Core
 Imports TCPCommunicator
 Imports TuTNet
 
-' J12: the licence client engine behind the host check, created directly, serving requests on a
+' The licence client engine behind the host check, created directly, serving requests on a
 ' free port of 127.0.0.1 through ProtocolMessageHandler and MessageDispatcher.
 Public Class EngineTests
 
