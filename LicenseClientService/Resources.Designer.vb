@@ -4,14 +4,14 @@ Imports System.Resources
 <Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Resources.Tools.StronglyTypedResourceBuilder", "4.0.0.0"), _
  Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
  Global.Microsoft.VisualBasic.HideModuleNameAttribute()> _
-Friend Module Resources2
+Friend Module Resources
 
     Private m_ResourceManager As ResourceManager
     Private m_Culture As CultureInfo
 
     Friend Function GetResourceManager() As ResourceManager
         If Object.ReferenceEquals(m_ResourceManager, Nothing) Then
-            m_ResourceManager = New ResourceManager(StringTable.axx(1223371191), GetType(Resources2).Assembly)
+            m_ResourceManager = New ResourceManager(StringTable.axx(1223371191), GetType(Resources).Assembly)
         End If
         Return m_ResourceManager
     End Function
