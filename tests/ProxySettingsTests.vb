@@ -3,7 +3,7 @@ Imports System.Reflection
 Imports System.Runtime.ExceptionServices
 Imports System.Xml.Linq
 
-' P1: the proxy settings program (ProxySettings). The control runs in an AppDomain whose config file is
+' The proxy settings program (ProxySettings). The control runs in an AppDomain whose config file is
 ' that of a copy of ProxySettings.exe, as the program itself reads its own .exe.config. The tests
 ' reach the program late bound and by reflection, as they reference no Windows Forms.
 Public Class ProxySettingsTests
@@ -92,14 +92,14 @@ Public Class ProxySettingsTests
     End Sub
 
     <Fact>
-    Public Sub J1_OpenShowsTheConfigSection()
+    Public Sub OpenShowsTheConfigSection()
         WithCopiedExe(Sub(driver, config)
                           Assert.Equal({"Don't use a proxy", "Not applicable", "http://localhost:3128/", "", ""}, driver.Load())
                       End Sub)
     End Sub
 
     <Fact>
-    Public Sub J2_SaveWritesTheSectionWithThePasswordEncrypted()
+    Public Sub SaveWritesTheSectionWithThePasswordEncrypted()
         WithCopiedExe(Sub(driver, config)
                           Assert.True(driver.Save("Use a proxy", "Save credentials", "http://proxy.example.test:8080/", "alice", "s3cret!"))
                           Dim section As XElement = XDocument.Load(config).Root.Element("authProxyConfig")

@@ -3,7 +3,7 @@ Imports System.IO
 Imports System.IO.Pipes
 Imports System.Text
 
-' P3: the service runner (008) with the licence client service (005's Service1), run as the README
+' The service runner (LicenseClientRunner) with the licence client service (Service1), run as the README
 ' starts it: under Mono with a file-backed event log, whose entries the runner echoes.
 Public Class ServiceRunnerTests
     Implements IDisposable
@@ -32,7 +32,7 @@ Public Class ServiceRunnerTests
         Return Nothing
     End Function
 
-    ' J10: "exit" ends the runner with code 0.
+    ' "exit" ends the runner with code 0.
     Private Sub ExitRunner()
         runner.StandardInput.WriteLine("exit")
         Assert.True(runner.WaitForExit(20000))
@@ -56,7 +56,7 @@ Public Class ServiceRunnerTests
         End Using
     End Function
 
-    ' J11: a command sent through the pipe runs and is answered with one byte.
+    ' A command sent through the pipe runs and is answered with one byte.
     <Fact>
     Public Sub PipeCommandRunsAndIsAnsweredWithOneByte()
         StartRunner()
@@ -75,7 +75,7 @@ Public Class ServiceRunnerTests
         ExitRunner()
     End Sub
 
-    ' J7: "start a b" reaches ClientBootstrapper's host check, which no build here passes; the
+    ' "start a b" reaches ClientBootstrapper's host check, which no build here passes; the
     ' service writes the failure and its cause to its event log and the runner echoes it.
     <Fact>
     Public Sub StartFailsAtTheHostCheck()
