@@ -1,31 +1,31 @@
-Friend Interface IKeyDeriver
+Friend Interface ISignatureCreator
     Function Separator() As Char
     Function ComputeSignature(value As String) As String
 End Interface
 
-Friend Interface IHashSigner
+Friend Interface ISignatureVerifier
     Function Separator() As Char
     Function VerifySignature(value As String, signature As String) As Boolean
 End Interface
 
 Friend Interface IHmacSigner
-    Inherits IKeyDeriver, IHashSigner
+    Inherits ISignatureCreator, ISignatureVerifier
 End Interface
 
-Friend Interface IPrimaryReader
-    Function ReadNext(value As String, ByRef failure As ChainedException) As String
+Friend Interface IStringEncryptor
+    Function Encrypt(value As String, ByRef failure As ChainedException) As String
 End Interface
 
-Friend Interface ISecondaryReader
-    Function ReadPrevious(value As String, ByRef failure As ChainedException) As String
+Friend Interface IStringDecryptor
+    Function Decrypt(value As String, ByRef failure As ChainedException) As String
 End Interface
 
-Friend Interface ISelector
-    Function ReadEncoded(value As String) As String
+Friend Interface ICredentialValidator
+    Function EncryptToHex(value As String) As String
     Function Matches(plainText As String, encrypted As String) As Boolean
 End Interface
 
-Friend Interface IReaderHost
-    Function ReadNext(value As String, ByRef failure As ChainedException) As String
-    Function ReadPrevious(value As String, ByRef failure As ChainedException) As String
+Friend Interface IStringCipher
+    Function Encrypt(value As String, ByRef failure As ChainedException) As String
+    Function Decrypt(value As String, ByRef failure As ChainedException) As String
 End Interface

@@ -2,19 +2,19 @@ Imports System.IO
 Imports System.Security.Cryptography
 
 Friend NotInheritable Class ConfigDecryptor
-    Implements ISecondaryReader
+    Implements IStringDecryptor
     Implements IDisposable
 
 #Region "Member Variables"
 
-    Private _asymCrypt As IHashSigner
+    Private _asymCrypt As ISignatureVerifier
     Private _symAlgo As SymmetricAlgorithm
 
 #End Region
 
 #Region "CTor"
 
-    Friend Sub New(symAlgo As SymmetricAlgorithm, asymCrypto As IHashSigner)
+    Friend Sub New(symAlgo As SymmetricAlgorithm, asymCrypto As ISignatureVerifier)
         Me._symAlgo = symAlgo
         Me._asymCrypt = asymCrypto
     End Sub
@@ -23,7 +23,7 @@ Friend NotInheritable Class ConfigDecryptor
 
 #Region "Reading"
 
-    Friend Function ReadVerifiedValue(ByVal value As String, ByRef invExc As ChainedException) As String Implements ISecondaryReader.ReadPrevious
+    Friend Function ReadVerifiedValue(ByVal value As String, ByRef invExc As ChainedException) As String Implements IStringDecryptor.Decrypt
         Dim decrypted As String = DecryptString(value, invExc)
         If decrypted IsNot Nothing Then
             Dim signedEncrypted As Tuple(Of String, String) = PairSplitter.SplitPair(_asymCrypt.Separator(), decrypted, invExc)

@@ -2,19 +2,19 @@ Imports System.IO
 Imports System.Security.Cryptography
 
 Friend NotInheritable Class ConfigEncryptor
-    Implements IPrimaryReader
+    Implements IStringEncryptor
     Implements IDisposable
 
 #Region "Member Variables"
 
-    Private _asymCrypt As IKeyDeriver
+    Private _asymCrypt As ISignatureCreator
     Private _symAlgo As SymmetricAlgorithm
 
 #End Region
 
 #Region "CTor"
 
-    Friend Sub New(symAlgo As SymmetricAlgorithm, asymCrypt As IKeyDeriver)
+    Friend Sub New(symAlgo As SymmetricAlgorithm, asymCrypt As ISignatureCreator)
         Me._symAlgo = symAlgo
         Me._asymCrypt = asymCrypt
     End Sub
@@ -23,7 +23,7 @@ Friend NotInheritable Class ConfigEncryptor
 
 #Region "Writing"
 
-    Friend Function EncryptString(ByVal value As String, ByRef invExc As ChainedException) As String Implements IPrimaryReader.ReadNext
+    Friend Function EncryptString(ByVal value As String, ByRef invExc As ChainedException) As String Implements IStringEncryptor.Encrypt
         Dim ciphertext As Byte() = EncryptBytes(PairSplitter.FormatMessage(_asymCrypt.Separator(), _asymCrypt.ComputeSignature(value), value), invExc)
         If ciphertext IsNot Nothing Then
             Return ByteConverter.ConvertBytesToBase64(ciphertext)

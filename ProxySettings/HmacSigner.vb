@@ -9,11 +9,11 @@ Friend NotInheritable Class HmacSigner
         _algorithm = algorithm
     End Sub
 
-    Friend Function Separator() As Char Implements IKeyDeriver.Separator, IHashSigner.Separator
+    Friend Function Separator() As Char Implements ISignatureCreator.Separator, ISignatureVerifier.Separator
         Return "¶"c
     End Function
 
-    Friend Function ComputeSignature(value As String) As String Implements IKeyDeriver.ComputeSignature
+    Friend Function ComputeSignature(value As String) As String Implements ISignatureCreator.ComputeSignature
         Dim result As String
         Using hmac As New HMACSHA512(_algorithm.Key)
             result = ByteConverter.Convert(hmac.ComputeHash(ByteConverter.Convert(value))).Replace("¶"c, " "c)
@@ -21,7 +21,7 @@ Friend NotInheritable Class HmacSigner
         Return result
     End Function
 
-    Friend Function VerifySignature(value As String, signature As String) As Boolean Implements IHashSigner.VerifySignature
+    Friend Function VerifySignature(value As String, signature As String) As Boolean Implements ISignatureVerifier.VerifySignature
         Return ComputeSignature(value).Equals(signature)
     End Function
 

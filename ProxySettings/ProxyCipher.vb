@@ -12,14 +12,14 @@ Module ProxyCipher
         If String.IsNullOrEmpty(value) Then
             Return String.Empty
         End If
-        Return Decrypt(ComputeKey(Message_Digest), value, False)
+        Return Transform(ComputeKey(Message_Digest), value, False)
     End Function
 
     Friend Function Encrypt(ByVal value As String) As String
         If String.IsNullOrEmpty(value) Then
             Return String.Empty
         End If
-        Return Decrypt(ComputeKey(Message_Digest), value, True)
+        Return Transform(ComputeKey(Message_Digest), value, True)
     End Function
 
 #End Region
@@ -32,18 +32,18 @@ Module ProxyCipher
         End Using
     End Function
 
-    Private Function Decrypt(ByVal key As Byte(), ByVal value As String, ByVal fEncrypt As Boolean) As String
-        Dim methInvExc As ChainedException = Nothing
+    Private Function Transform(ByVal key As Byte(), ByVal value As String, ByVal encrypting As Boolean) As String
+        Dim failure As ChainedException = Nothing
         Dim result As String
-        Using reader As CompositeReader = New CompositeReader(key)
-            If fEncrypt Then
-                result = reader.ReadNext(value, methInvExc)
+        Using cipher As AesCipher = New AesCipher(key)
+            If encrypting Then
+                result = cipher.Encrypt(value, failure)
             Else
-                result = reader.ReadPrevious(value, methInvExc)
+                result = cipher.Decrypt(value, failure)
             End If
         End Using
-        If methInvExc IsNot Nothing Then
-            Throw methInvExc
+        If failure IsNot Nothing Then
+            Throw failure
         End If
         Return result
     End Function

@@ -1,5 +1,5 @@
 Friend NotInheritable Class ProxyCredentialValidator
-    Implements ISelector, IDisposable
+    Implements ICredentialValidator, IDisposable
 
     Private _encryptor As ConfigEncryptor
     Private _decryptor As ConfigDecryptor
@@ -9,7 +9,7 @@ Friend NotInheritable Class ProxyCredentialValidator
         _decryptor = decryptor
     End Sub
 
-    Friend Function ReadEncoded(value As String) As String Implements ISelector.ReadEncoded
+    Friend Function EncryptToHex(value As String) As String Implements ICredentialValidator.EncryptToHex
         Dim failure As ChainedException = Nothing
         Dim bytes As Byte() = _encryptor.EncryptBytes(value, failure)
         If failure IsNot Nothing Then
@@ -18,7 +18,7 @@ Friend NotInheritable Class ProxyCredentialValidator
         Return ByteConverter.ToEncodedString(bytes)
     End Function
 
-    Friend Function Matches(plainText As String, encrypted As String) As Boolean Implements ISelector.Matches
+    Friend Function Matches(plainText As String, encrypted As String) As Boolean Implements ICredentialValidator.Matches
         Dim result As Boolean
         Dim failure As ChainedException = Nothing
         Dim decrypted As String = _decryptor.DecryptString(encrypted, failure)

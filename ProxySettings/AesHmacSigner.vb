@@ -1,4 +1,4 @@
-Friend NotInheritable Class AesEncryptor
+Friend NotInheritable Class AesHmacSigner
     Inherits AesCipherBase
     Implements IHmacSigner
 
@@ -9,15 +9,15 @@ Friend NotInheritable Class AesEncryptor
         _signer = New HmacSigner(_cipher)
     End Sub
 
-    Friend Function Separator() As Char Implements IKeyDeriver.Separator, IHashSigner.Separator
-        Return DirectCast(_signer, IKeyDeriver).Separator()
+    Friend Function Separator() As Char Implements ISignatureCreator.Separator, ISignatureVerifier.Separator
+        Return _signer.Separator()
     End Function
 
-    Friend Function ComputeSignature(value As String) As String Implements IKeyDeriver.ComputeSignature
+    Friend Function ComputeSignature(value As String) As String Implements ISignatureCreator.ComputeSignature
         Return _signer.ComputeSignature(value)
     End Function
 
-    Friend Function VerifySignature(value As String, signature As String) As Boolean Implements IHashSigner.VerifySignature
+    Friend Function VerifySignature(value As String, signature As String) As Boolean Implements ISignatureVerifier.VerifySignature
         Return _signer.VerifySignature(value, signature)
     End Function
 
