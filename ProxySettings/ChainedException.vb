@@ -4,37 +4,37 @@ Friend Class ChainedException
     ''' <summary>
     ''' Kept only when the constructor taking just the inner exception is used.
     ''' </summary>
-    Private exceptionStack As String = StringResolver.dj(427203007)
+    Private detail As String = StringResolver.dj(427203007)
 
     Friend Sub New(ByVal ex As Exception)
         MyBase.New(StringResolver.dj(427202909), ex)
     End Sub
 
-    Friend Sub New(ByVal controlName As String)
+    Friend Sub New(ByVal detail As String)
         MyBase.New(StringResolver.dj(427202909))
-        Me.exceptionStack = controlName
+        Me.detail = detail
     End Sub
 
-    Friend Sub New(ByVal controlName As String, ex As Exception)
+    Friend Sub New(ByVal detail As String, ex As Exception)
         MyBase.New(StringResolver.dj(427202909), ex)
-        Me.exceptionStack = controlName
+        Me.detail = detail
     End Sub
 
-    Friend Sub New(ByVal message As String, controlName As String)
+    Friend Sub New(ByVal message As String, detail As String)
         MyBase.New(message)
-        Me.exceptionStack = controlName
+        Me.detail = detail
     End Sub
 
-    Friend Sub New(ByVal message As String, controlName As String, ex As Exception)
+    Friend Sub New(ByVal message As String, detail As String, ex As Exception)
         MyBase.New(message, ex)
-        Me.exceptionStack = controlName
+        Me.detail = detail
     End Sub
 
     ''' <summary>Returns exception message stack.</summary>
     Friend Function BuildMessageChain() As String
         Dim sb As New Text.StringBuilder
 
-        sb.Append(Me.exceptionStack)
+        sb.Append(Me.detail)
         sb.Append(StringResolver.dj(427202961))
 
         ' Matches the exact type only, so a subclass such as ChainedFailure ends the chain. A null

@@ -7,31 +7,31 @@ Friend NotInheritable Class ConfigDecryptor
 
 #Region "Member Variables"
 
-    Private _asymCrypt As ISignatureVerifier
+    Private _signer As ISignatureVerifier
     Private _symAlgo As SymmetricAlgorithm
 
 #End Region
 
 #Region "CTor"
 
-    Friend Sub New(symAlgo As SymmetricAlgorithm, asymCrypto As ISignatureVerifier)
+    Friend Sub New(symAlgo As SymmetricAlgorithm, signer As ISignatureVerifier)
         Me._symAlgo = symAlgo
-        Me._asymCrypt = asymCrypto
+        Me._signer = signer
     End Sub
 
 #End Region
 
 #Region "Reading"
 
-    Friend Function ReadVerifiedValue(ByVal value As String, ByRef invExc As ChainedException) As String Implements IStringDecryptor.Decrypt
-        Dim decrypted As String = DecryptString(value, invExc)
+    Friend Function ReadVerifiedValue(ByVal value As String, ByRef failure As ChainedException) As String Implements IStringDecryptor.Decrypt
+        Dim decrypted As String = DecryptString(value, failure)
         If decrypted IsNot Nothing Then
-            Dim signedEncrypted As Tuple(Of String, String) = PairSplitter.SplitPair(_asymCrypt.Separator(), decrypted, invExc)
+            Dim signedEncrypted As Tuple(Of String, String) = PairSplitter.SplitPair(_signer.Separator(), decrypted, failure)
             If signedEncrypted IsNot Nothing Then
-                If _asymCrypt.VerifySignature(signedEncrypted.Item2, signedEncrypted.Item1) Then
+                If _signer.VerifySignature(signedEncrypted.Item2, signedEncrypted.Item1) Then
                     Return signedEncrypted.Item2
                 Else
-                    invExc = New ConfigurationFailedException("encrypted string signature couldn't be verified")
+                    failure = New ConfigurationFailedException("encrypted string signature couldn't be verified")
                     Return Nothing
                 End If
             Else
@@ -46,7 +46,7 @@ Friend NotInheritable Class ConfigDecryptor
 
 #Region "Friend"
 
-    Friend Function DecryptString(ByVal base64Ciphertext As String, ByRef invExc As ChainedException) As String
+    Friend Function DecryptString(ByVal base64Ciphertext As String, ByRef failure As ChainedException) As String
         Try
             Dim ciphertext As Byte() = ByteConverter.ConvertBase64ToBytes(base64Ciphertext)
             Dim plainText As String = String.Empty
@@ -59,10 +59,10 @@ Friend NotInheritable Class ConfigDecryptor
                 Return plainText
             End Using
         Catch cryptoExc As CryptographicException
-            invExc = New ConfigurationFailedException("string was either tampered with OR was not encrypted using the same cryptosystem.", cryptoExc)
+            failure = New ConfigurationFailedException("string was either tampered with OR was not encrypted using the same cryptosystem.", cryptoExc)
             Return Nothing
         Catch ex As Exception
-            invExc = New ChainedException("unknown even exception. Decryption error", ex)
+            failure = New ChainedException("unknown even exception. Decryption error", ex)
             Return Nothing
         End Try
     End Function

@@ -7,24 +7,24 @@ Friend NotInheritable Class ConfigEncryptor
 
 #Region "Member Variables"
 
-    Private _asymCrypt As ISignatureCreator
+    Private _signer As ISignatureCreator
     Private _symAlgo As SymmetricAlgorithm
 
 #End Region
 
 #Region "CTor"
 
-    Friend Sub New(symAlgo As SymmetricAlgorithm, asymCrypt As ISignatureCreator)
+    Friend Sub New(symAlgo As SymmetricAlgorithm, signer As ISignatureCreator)
         Me._symAlgo = symAlgo
-        Me._asymCrypt = asymCrypt
+        Me._signer = signer
     End Sub
 
 #End Region
 
 #Region "Writing"
 
-    Friend Function EncryptString(ByVal value As String, ByRef invExc As ChainedException) As String Implements IStringEncryptor.Encrypt
-        Dim ciphertext As Byte() = EncryptBytes(PairSplitter.FormatMessage(_asymCrypt.Separator(), _asymCrypt.ComputeSignature(value), value), invExc)
+    Friend Function EncryptString(ByVal value As String, ByRef failure As ChainedException) As String Implements IStringEncryptor.Encrypt
+        Dim ciphertext As Byte() = EncryptBytes(PairSplitter.FormatMessage(_signer.Separator(), _signer.ComputeSignature(value), value), failure)
         If ciphertext IsNot Nothing Then
             Return ByteConverter.ConvertBytesToBase64(ciphertext)
         Else
@@ -36,7 +36,7 @@ Friend NotInheritable Class ConfigEncryptor
 
 #Region "Friend"
 
-    Friend Function EncryptBytes(ByVal plainText As String, ByRef invExc As ChainedException) As Byte()
+    Friend Function EncryptBytes(ByVal plainText As String, ByRef failure As ChainedException) As Byte()
         Try
             Using ciphertext As New MemoryStream()
                 Using cryptoStream As New CryptoStream(ciphertext, _symAlgo.CreateEncryptor(), CryptoStreamMode.Write)
@@ -47,10 +47,10 @@ Friend NotInheritable Class ConfigEncryptor
                 Return ciphertext.ToArray()
             End Using
         Catch cryptoException As CryptographicException
-            invExc = New ConfigurationFailedException("string was either tampered with OR was not encrypted using the same cryptosystem.", cryptoException)
+            failure = New ConfigurationFailedException("string was either tampered with OR was not encrypted using the same cryptosystem.", cryptoException)
             Return Nothing
         Catch ex As Exception
-            invExc = New ChainedException("unknown even exception. Decryption error", ex)
+            failure = New ChainedException("unknown even exception. Decryption error", ex)
             Return Nothing
         End Try
     End Function
