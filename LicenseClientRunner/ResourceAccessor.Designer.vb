@@ -1,7 +1,7 @@
 <Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Resources.Tools.StronglyTypedResourceBuilder", "4.0.0.0"), _
  Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
  Global.Microsoft.VisualBasic.HideModuleNameAttribute()> _
-Friend Module Resources2
+Friend Module ResourceAccessor
 
     Private resourceMan As Global.System.Resources.ResourceManager
 
@@ -9,7 +9,7 @@ Friend Module Resources2
 
     Friend Function GetResourceManager() As Global.System.Resources.ResourceManager
         If Object.ReferenceEquals(resourceMan, Nothing) Then
-            resourceMan = New Global.System.Resources.ResourceManager("LicenseClient.Runner.Resources", GetType(Resources2).Assembly)
+            resourceMan = New Global.System.Resources.ResourceManager("LicenseClient.Runner.Resources", GetType(ResourceAccessor).Assembly)
         End If
         Return resourceMan
     End Function
