@@ -15,7 +15,7 @@ Public Module ServiceConsoleHost
     Private PipeServerThread As Thread
 
     Private pipeServer As NamedPipeServerStream
-    Private [ReadOnly] As Boolean = False
+    Private Running As Boolean = False
 
     <STAThread()>
     Sub Main()
@@ -36,9 +36,9 @@ Public Module ServiceConsoleHost
             ServiceEventLog.EnableRaisingEvents = True
             AddHandler ServiceEventLog.EntryWritten, AddressOf ServiceEventLog_EntryWritten
 
-            PipeServerThread = New Thread(AddressOf PipeServ)
+            PipeServerThread = New Thread(AddressOf ServePipe)
             If CreatePipeServer() Then PipeServerThread.Start()
-            [ReadOnly] = True
+            Running = True
 
             Console.WriteLine("Enter any valid command to begin (eg. help)" & vbCrLf & "Enter the command 'exit' to exit.")
 
@@ -47,18 +47,18 @@ Public Module ServiceConsoleHost
             Do
 
                 ' Read the next command entered at the console:
-                Dim CArray As String() = Console.ReadLine().Split(" "c)
+                Dim words As String() = Console.ReadLine().Split(" "c)
 
                 ' Parse the command to relevant Onstart/Onstop/etc. calls
-                If CArray.Length > 0 Then
-                    StartServiceAndCommandLoop(CArray)
+                If words.Length > 0 Then
+                    ExecuteCommand(words)
                 Else
                     Console.WriteLine("Please enter a command.")
                 End If
 
                 Console.WriteLine()
 
-            Loop While [ReadOnly]
+            Loop While Running
             ServiceEventLog.Dispose()
         Catch ex As Exception
             ' Show exception
@@ -69,7 +69,7 @@ Public Module ServiceConsoleHost
         End Try
     End Sub
 
-    Private Sub StartServiceAndCommandLoop(ByVal parameters As String())
+    Private Sub ExecuteCommand(ByVal parameters As String())
         Dim commands As String() = Nothing
         Select Case parameters(0).ToLower()
             Case "help"
@@ -99,7 +99,7 @@ Public Module ServiceConsoleHost
                     Console.WriteLine("We expect at least a second argument")
                 End If
             Case "exit"
-                [ReadOnly] = False
+                Running = False
                 Call StopService()
             Case Else
                 Console.WriteLine("Command not recognized.")
@@ -135,7 +135,7 @@ Public Module ServiceConsoleHost
         PipeServerThread.Abort()
     End Sub
 
-    Private Sub PipeServ()
+    Private Sub ServePipe()
 
         Do
             ' If pipe server disposed correctly by the abort process, I should then connect and receive a negative result
@@ -151,28 +151,28 @@ Public Module ServiceConsoleHost
 
             Try
                 While pipeServer.CanRead And pipeServer.IsConnected
-                    Dim ByteArray As Byte() = ReadPipeBytes(4)
-                    If ByteArray Is Nothing Then
+                    Dim lengthBytes As Byte() = ReadPipeBytes(4)
+                    If lengthBytes Is Nothing Then
                         Exit While
                     End If
 
-                    Dim numBytes As Integer = BitConverter.ToInt32(ByteArray, 0)
-                    If numBytes < 0 Then
+                    Dim messageLength As Integer = BitConverter.ToInt32(lengthBytes, 0)
+                    If messageLength < 0 Then
                         Exit While
                     End If
 
                     ' Read the message as it arrives instead of allocating the announced size up front
-                    Dim numArray As Byte() = ReadPipeBytes(numBytes)
-                    If numArray Is Nothing Then
+                    Dim messageBytes As Byte() = ReadPipeBytes(messageLength)
+                    If messageBytes Is Nothing Then
                         Exit While
                     End If
 
                     Dim unicode As UnicodeEncoding = New UnicodeEncoding()
-                    Dim result As String = unicode.GetString(numArray)
+                    Dim command As String = unicode.GetString(messageBytes)
 
-                    If result.Length > 0 Then
-                        Console.WriteLine(String.Format("Pipe Command: {0}", result))
-                        StartServiceAndCommandLoop(result.Split())
+                    If command.Length > 0 Then
+                        Console.WriteLine(String.Format("Pipe Command: {0}", command))
+                        ExecuteCommand(command.Split())
                         pipeServer.Write(New Byte(0) {}, 0, 1)
                     End If
                 End While
@@ -220,7 +220,7 @@ Public Module ServiceConsoleHost
             pipeServer.Close()
             pipeServer.Dispose()
             pipeServer = Nothing
-            PipeServerThread = New Thread(AddressOf PipeServ)
+            PipeServerThread = New Thread(AddressOf ServePipe)
             PipeServerThread.Start()
         End Try
     End Sub
