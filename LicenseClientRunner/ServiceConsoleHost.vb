@@ -6,7 +6,7 @@ Imports LicenseClient.Core
 
 Public Module ServiceConsoleHost
 
-    Private [ServiceName] As String = "LicenseClientService"
+    Private ServiceName As String = "LicenseClientService"
 
     Private Service1 As Service1
 
@@ -107,7 +107,7 @@ Public Module ServiceConsoleHost
     End Sub
 
     Private Sub ServiceEventLog_EntryWritten(ByVal sender As Object, ByVal e As EntryWrittenEventArgs)
-        If e.Entry.Source = [ServiceName] Then
+        If e.Entry.Source = ServiceName Then
             Console.WriteLine(String.Format("{0}   --   EventCenter   ---  {1}  ---  {2}", e.Entry.TimeWritten.ToString("dd-MM-yyyy hh:mm:ss"), e.Entry.Category, e.Entry.Message))
         End If
     End Sub
