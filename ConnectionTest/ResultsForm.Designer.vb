@@ -2,7 +2,7 @@
 Partial Public NotInheritable Class ResultsForm
     Inherits System.Windows.Forms.Form
 
-    Private disposing As System.ComponentModel.IContainer
+    Private components As System.ComponentModel.IContainer
 
     Private label1 As Label, lblTitle As Label, lblMessage As Label, lblDetailsAndLogInfo As Label
     Private lnkLogFilePath As LinkLabel, lblErrors As Label
@@ -13,8 +13,8 @@ Partial Public NotInheritable Class ResultsForm
     <System.Diagnostics.DebuggerNonUserCode()> _
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         Try
-            If disposing AndAlso Not (Me.disposing Is Nothing) Then
-                Me.disposing.Dispose()
+            If disposing AndAlso Not (Me.components Is Nothing) Then
+                Me.components.Dispose()
             End If
         Finally
             MyBase.Dispose(disposing)
