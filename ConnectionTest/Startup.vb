@@ -9,11 +9,11 @@ Module Startup
 
             ' This is set after any failed test, so the all-clear message appears only when a
             ' retry succeeds. A first-time success exits silently.
-            Dim atLeastOneSuccessfulFirstTimeTry As Boolean = False
+            Dim hadFailedTest As Boolean = False
             While True
-                Dim firstResults As Results(Of String) = Nothing
+                Dim testResults As Results(Of String) = Nothing
                 Try
-                    firstResults = TestConnection()
+                    testResults = TestConnection()
                 Catch ex As Exception
                     MessageBox.Show(ex.ToString(), "Test Connection Results", MessageBoxButtons.OK, MessageBoxIcon.Error)
                     ' A test that throws shows the error and ends the loop, and Main still returns
@@ -21,17 +21,17 @@ Module Startup
                     Exit While
                 End Try
 
-                If firstResults.Success Then
-                    If atLeastOneSuccessfulFirstTimeTry Then
+                If testResults.Success Then
+                    If hadFailedTest Then
                         MessageBox.Show("Everything looks good.", "Test Connection Results", MessageBoxButtons.OK, MessageBoxIcon.Information)
                     End If
                     Exit While
                 Else
-                    atLeastOneSuccessfulFirstTimeTry = True
+                    hadFailedTest = True
 
-                    Dim end_Renamed As Boolean = PopTestConnectionResultsWindow(firstResults)
+                    Dim stopTesting As Boolean = PopTestConnectionResultsWindow(testResults)
 
-                    If end_Renamed Then
+                    If stopTesting Then
                         Exit While
                     End If
                 End If
@@ -43,8 +43,8 @@ Module Startup
         End Try
     End Function
 
-    Private Function PopTestConnectionResultsWindow(ByVal firstResults As Results(Of String)) As Boolean
-        Dim resultsWindow As New ResultsForm(firstResults.AdditionalInfo, firstResults.Log, firstResults.Exceptions)
+    Private Function PopTestConnectionResultsWindow(ByVal testResults As Results(Of String)) As Boolean
+        Dim resultsWindow As New ResultsForm(testResults.AdditionalInfo, testResults.Log, testResults.Exceptions)
         resultsWindow.ShowDialog()
         ' Returns True, which stops retrying, when the form reports FormResult.Tries. Any other
         ' result runs the test again.
@@ -52,8 +52,8 @@ Module Startup
     End Function
 
     Private Function TestConnection() As Results(Of String)
-        Dim outerAdapter As New InstallerAdapter()
-        Return outerAdapter.TestConnection()
+        Dim adapter As New InstallerAdapter()
+        Return adapter.TestConnection()
     End Function
 
     Private Sub ParseArgs(ByVal args As String())
@@ -93,11 +93,11 @@ Module Startup
     End Sub
 
     Private Function GetValue(ByVal s As String) As String
-        Dim sArray As String() = s.Split("="c)
+        Dim parts As String() = s.Split("="c)
         ' "-n= Foo" gives "Foo". Text after a second "=" is dropped, and an argument with no "="
         ' gives an empty string.
-        If sArray.GetUpperBound(0) > 0 Then
-            Return sArray(1).Trim()
+        If parts.GetUpperBound(0) > 0 Then
+            Return parts(1).Trim()
         Else
             Return String.Empty
         End If
