@@ -31,25 +31,25 @@ Namespace LicenseAdapter.Installer
             End Get
         End Property
 
-        ''' <summary>The adapter's log: the second option's name in the folder of RuntimeOptions.</summary>
+        ''' <summary>The adapter's log: the adapter name in the folder of RuntimeOptions.</summary>
         Friend Shared Function LogFilePath() As String
-            Return Path.Combine(RuntimeOptions.GetDirectoryPath(), RuntimeOptions.GetSecondOption() & ".log")
+            Return Path.Combine(RuntimeOptions.GetDirectoryPath(), RuntimeOptions.GetAdapterName() & ".log")
         End Function
 
         ''' <summary>
-        ''' Sends the test-connection request in the caller's name (first option). Success only when
+        ''' Sends the test-connection request in the caller's name. Success only when
         ''' the service answers it with a response; every failure lands in Exceptions and Log.
         ''' </summary>
         Public Function TestConnection() As Results(Of String)
             Dim result As New Results(Of String) With {.Log = New List(Of String), .Exceptions = New List(Of Exception)}
             Dim target As String = String.Format("{0}:{1}", mConfig.IP, mConfig.Port)
             AddLog(result, String.Format("{0} ({1}) tests the connection to the licence client service at {2}.",
-                                         RuntimeOptions.GetFirstOption(), RuntimeOptions.GetSecondOption(), target))
+                                         RuntimeOptions.GetCaller(), RuntimeOptions.GetAdapterName(), target))
             Dim answer As New AnswerHandler(mConfig.CallTimeout)
             Try
                 Dim client As New CommunicatorClient(New TCPProtocolClient(mConfig.IP, mConfig.Port, mConfig.TCPTimeout))
                 client.AddMsgHandler(answer)
-                client.SendRequest(New TestConnectionRequest(RuntimeOptions.GetFirstOption()), Nothing)
+                client.SendRequest(New TestConnectionRequest(RuntimeOptions.GetCaller()), Nothing)
             Catch ex As Exception
                 result.Exceptions.Add(ex)
                 AddLog(result, String.Format("The request failed: {0} ({1})", ex.Message, ex.GetBaseException().Message))

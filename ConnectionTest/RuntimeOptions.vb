@@ -3,24 +3,24 @@
 ''' the setters accept any value without checks.
 ''' </summary>
 Module RuntimeOptions
-    Private firstOption As String
-    Private secondOption As String
+    Private caller As String
+    Private adapterName As String
     Private directoryPath As String
 
-    Public Function GetFirstOption() As String
-        Return firstOption
+    Public Function GetCaller() As String
+        Return caller
     End Function
 
-    Public Sub SetFirstOption(ByVal value As String)
-        firstOption = value
+    Public Sub SetCaller(ByVal value As String)
+        caller = value
     End Sub
 
-    Public Function GetSecondOption() As String
-        Return secondOption
+    Public Function GetAdapterName() As String
+        Return adapterName
     End Function
 
-    Public Sub SetSecondOption(ByVal value As String)
-        secondOption = value
+    Public Sub SetAdapterName(ByVal value As String)
+        adapterName = value
     End Sub
 
     Public Function GetDirectoryPath() As String

@@ -58,8 +58,8 @@ Module Startup
 
     Private Sub ParseArgs(ByVal args As String())
         ' Default values
-        RuntimeOptions.SetFirstOption("SyraLio")
-        RuntimeOptions.SetSecondOption("LicenseAdapter")
+        RuntimeOptions.SetCaller("SyraLio")
+        RuntimeOptions.SetAdapterName("LicenseAdapter")
         RuntimeOptions.SetDirectoryPath(My.Application.Info.DirectoryPath)
 
         ' Arguments that match no switch are ignored.
@@ -73,7 +73,7 @@ Module Startup
                     value = GetValue(arg)
                     ' An empty or missing value keeps the default set above.
                     If value.Length > 0 Then
-                        RuntimeOptions.SetFirstOption(value)
+                        RuntimeOptions.SetCaller(value)
                     End If
                     Continue For
                 Case "-p"
@@ -85,7 +85,7 @@ Module Startup
                 Case "-n"
                     value = GetValue(arg)
                     If value.Length > 0 Then
-                        RuntimeOptions.SetSecondOption(value)
+                        RuntimeOptions.SetAdapterName(value)
                     End If
                     Continue For
             End Select

@@ -87,16 +87,16 @@ Public Class ConnectionTestTests
         Using server As CommunicatorServer = StartService(port, handler)
             Assert.Equal(0, Startup.Main(args.Replace("{tmp}", tmp).Split("|"c)))
         End Using
-        Assert.Equal(first, RuntimeOptions.GetFirstOption())
-        Assert.Equal(second, RuntimeOptions.GetSecondOption())
+        Assert.Equal(first, RuntimeOptions.GetCaller())
+        Assert.Equal(second, RuntimeOptions.GetAdapterName())
         Assert.Equal(tmp, RuntimeOptions.GetDirectoryPath())
         Assert.Equal(first, handler.Caller)
     End Sub
 
     ' What ParseArgs sets before any test runs.
     Private Shared Sub SetOptions()
-        RuntimeOptions.SetFirstOption("SyraLio")
-        RuntimeOptions.SetSecondOption("ConnectionTestTests")
+        RuntimeOptions.SetCaller("SyraLio")
+        RuntimeOptions.SetAdapterName("ConnectionTestTests")
         RuntimeOptions.SetDirectoryPath(Path.GetTempPath())
     End Sub
 
