@@ -5,7 +5,7 @@ Imports LicenseAdapter.Installer
 Imports TCPCommunicator
 Imports TuTNet
 
-' P2: the connection test program (ConnectionTest). A CommunicatorServer on a free port of 127.0.0.1
+' The connection test program (ConnectionTest). A CommunicatorServer on a free port of 127.0.0.1
 ' plays the licence client service's side of the test-connection request.
 Public Class ConnectionTestTests
 
@@ -72,7 +72,7 @@ Public Class ConnectionTestTests
         Return server
     End Function
 
-    ' J3 through Main against an answering service (silent exit 0). "{tmp}" is the temp folder.
+    ' Through Main against an answering service (silent exit 0). "{tmp}" is the temp folder.
     ' Empty values and arguments without "=" keep the defaults, short and unknown ones are
     ' ignored, the first two characters choose the switch, text after a second "=" is dropped.
     <Theory>
@@ -100,7 +100,7 @@ Public Class ConnectionTestTests
         RuntimeOptions.SetDirectoryPath(Path.GetTempPath())
     End Sub
 
-    ' J4: an answer succeeds; a refusal is a failure with the service's error.
+    ' An answer succeeds; a refusal is a failure with the service's error.
     <Theory>
     <InlineData(False)>
     <InlineData(True)>
@@ -129,7 +129,7 @@ Public Class ConnectionTestTests
         Assert.Equal(2, result.Log.Count)
     End Sub
 
-    ' J5: "Test again" asks for another run, "Close" ends; the errors tab lists the inner errors.
+    ' "Test again" asks for another run, "Close" ends; the errors tab lists the inner errors.
     <Theory>
     <InlineData("btnContinue", ResultsForm.FormResult.Retry)>
     <InlineData("btnCancel", ResultsForm.FormResult.Tries)>
