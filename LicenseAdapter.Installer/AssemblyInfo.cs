@@ -1,2 +1,2 @@
-// The connection test (004) sends ActivationMessageCodes.State values, which are internal here.
+// The connection test (ConnectionTest) sends ActivationMessageCodes.State values, which are internal here.
 [assembly: System.Runtime.CompilerServices.InternalsVisibleTo("ConnectionTest")]
