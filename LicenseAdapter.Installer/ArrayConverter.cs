@@ -7,16 +7,16 @@ internal sealed class ArrayConverter
 {
     internal static List<T> ToList<T>(T[] array)
     {
-        List<T> resFromList;
+        List<T> list;
         if (array != null)
         {
-            resFromList = new List<T>(array);
+            list = new List<T>(array);
         }
         else
         {
-            resFromList = new List<T>();
+            list = new List<T>();
         }
 
-        return resFromList;
+        return list;
     }
 }
