@@ -1,4 +1,4 @@
-Friend NotInheritable Class MessageSerializer2
+Friend NotInheritable Class KeyRecordSerializer
     Inherits RecordWriterBase(Of mh)
 
     Private _parts As FourPartSerializer
@@ -6,15 +6,15 @@ Friend NotInheritable Class MessageSerializer2
     ''' Cell layout is the FourPartSerializer cells, then cda, ccz and bcn. For example, 4 parts
     ''' give size 7 and indices 4, 5, 6.
     ''' </summary>
-    Private Shared _headerSize As Integer = FourPartSerializer.GetPartCount() + 3
+    Private Shared _cellCount As Integer = FourPartSerializer.GetPartCount() + 3
 
     Friend Sub New()
-        MyBase.New(GetHeaderSize())
+        MyBase.New(GetCellCount())
         _parts = New FourPartSerializer()
     End Sub
 
-    Friend Shared Function GetHeaderSize() As Integer
-        Return _headerSize
+    Friend Shared Function GetCellCount() As Integer
+        Return _cellCount
     End Function
 
     Friend Function Deserialize(ByVal args As Cell()) As mh
