@@ -9,7 +9,7 @@ Friend NotInheritable Class ExtendedRowWriter
         Me.m_Serializer = New KeyRecordSerializer()
     End Sub
 
-    Protected Overrides Sub __ne5250c19a9cc53b594645b48(ByVal record As RankedRecord, ByRef cells As Cell())
+    Protected Overrides Sub WriteFields(ByVal record As RankedRecord, ByRef cells As Cell())
         Me.m_Serializer.Serialize(record, cells)
         cells(KeyRecordSerializer.GetCellCount()) = CellConverter.amf(record.GetRank())
     End Sub

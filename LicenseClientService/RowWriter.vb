@@ -8,7 +8,7 @@ Friend NotInheritable Class RowWriter
         MyBase.New(5)
     End Sub
 
-    Protected Overrides Sub __ne5250c19a9cc53b594645b48(ByVal record As ConfigRecord, ByRef cells As Cell())
+    Protected Overrides Sub WriteFields(ByVal record As ConfigRecord, ByRef cells As Cell())
         cells(0) = CellConverter.amf(record.bcz.bvw())
         cells(1) = CellConverter.amf(record.bda.bvw())
         cells(2) = CellConverter.amf(record.bdb.bvw())

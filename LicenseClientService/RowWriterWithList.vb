@@ -11,7 +11,7 @@ Friend NotInheritable Class RowWriterWithList
         Me.m_ElementConverter = New ValueEncoder(Of Element)(New ElementFactory())
     End Sub
 
-    Protected Overrides Sub __ne5250c19a9cc53b594645b48(ByVal record As ListRecord, ByRef cells As Cell())
+    Protected Overrides Sub WriteFields(ByVal record As ListRecord, ByRef cells As Cell())
         ' CInt throws OverflowException for a value outside the Integer range.
         cells(0) = CellConverter.amf(CInt(record.cce()))
         cells(1) = Me.m_ElementConverter.__neddc118f15d381942fd641d5(record.ccf())

@@ -16,7 +16,7 @@ Friend NotInheritable Class SettingsLoader
     ''' Cell 0 holds item.anc(). Cell 1 holds the dictionaries from item.cay(), converted as an
     ''' array.
     ''' </summary>
-    Protected Overrides Sub __ne5250c19a9cc53b594645b48(ByVal item As ErrorBase, ByRef cells As Cell())
+    Protected Overrides Sub WriteFields(ByVal item As ErrorBase, ByRef cells As Cell())
         cells(0) = CellConverter.amf(item.anc())
         cells(1) = Me.m_listConverter.__neddc118f15d381942fd641d5(item.cay().ToArray())
     End Sub

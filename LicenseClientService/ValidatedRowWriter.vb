@@ -9,7 +9,7 @@ Friend NotInheritable Class ValidatedRowWriter
     ''' <summary>
     ''' A context for which bsw() is False is rejected before any cell is set.
     ''' </summary>
-    Protected Overrides Sub __ne5250c19a9cc53b594645b48(ByVal context As StackContext, ByRef cells As Cell())
+    Protected Overrides Sub WriteFields(ByVal context As StackContext, ByRef cells As Cell())
         If Not context.bsw() Then
             Throw New Exception(StringTable.axx(1223374833))
         End If
