@@ -17,6 +17,6 @@ Friend NotInheritable Class ItemSerializer(Of T0)
     End Function
 
     Protected Overrides Sub WriteValues(ByVal args As Envelope(Of T0), ByVal retvals As Cell())
-        retvals(axc + 0) = Selector.__neddc118f15d381942fd641d5(args.Payload2)
+        retvals(axc + 0) = Selector.Encode(args.Payload2)
     End Sub
 End Class

@@ -14,7 +14,7 @@ Friend NotInheritable Class RowWriterWithList
     Protected Overrides Sub WriteFields(ByVal record As ListRecord, ByRef cells As Cell())
         ' CInt throws OverflowException for a value outside the Integer range.
         cells(0) = CellConverter.amf(CInt(record.cce()))
-        cells(1) = Me.m_ElementConverter.__neddc118f15d381942fd641d5(record.ccf())
-        cells(2) = Me.m_KeyConverter.__neddc118f15d381942fd641d5(record.awr())
+        cells(1) = Me.m_ElementConverter.Encode(record.ccf())
+        cells(2) = Me.m_KeyConverter.Encode(record.awr())
     End Sub
 End Class

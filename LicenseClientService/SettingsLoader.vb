@@ -18,7 +18,7 @@ Friend NotInheritable Class SettingsLoader
     ''' </summary>
     Protected Overrides Sub WriteFields(ByVal item As ErrorBase, ByRef cells As Cell())
         cells(0) = CellConverter.amf(item.anc())
-        cells(1) = Me.m_listConverter.__neddc118f15d381942fd641d5(item.cay().ToArray())
+        cells(1) = Me.m_listConverter.Encode(item.cay().ToArray())
     End Sub
 
 End Class

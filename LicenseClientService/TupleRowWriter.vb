@@ -12,7 +12,7 @@ Friend NotInheritable Class TupleRowWriter
     ''' Key written by TripleFieldWriter at index 0, string at index 1. The base was given 2 cells.
     ''' </summary>
     Protected Overrides Sub WriteFields(ByVal entry As Tuple(Of Key, String), ByRef cells As Cell())
-        cells(0) = Me.m_KeyWriter.__neddc118f15d381942fd641d5(entry.Item1)
+        cells(0) = Me.m_KeyWriter.Encode(entry.Item1)
         cells(1) = CellConverter.amf(entry.Item2)
     End Sub
 End Class
