@@ -88,9 +88,9 @@ Friend NotInheritable Class CertificateAuthenticator
         Return ErrorMapper.arw(err)
     End Function
 
-    Protected Overrides Function __n7febeead3cda104e124608a4(ByVal record As CertificateRecord,
-                                                             ByVal stream As Stream,
-                                                             ByVal options As ConnectionOptions) _
+    Protected Overrides Function CreateChannel(ByVal record As CertificateRecord,
+                                               ByVal stream As Stream,
+                                               ByVal options As ConnectionOptions) _
         As Channel
 
         Dim connection As New tc(record.arn(), record.cbq(), stream, options, StringTable.axx(1223372031), _errorReporter)

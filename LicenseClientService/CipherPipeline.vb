@@ -10,11 +10,11 @@ Friend NotInheritable Class CipherPipeline
 
 #Region " Constructors "
 
-    Friend Sub New(__certificateData As Byte(), __clientCertificate As X509Certificate2)
+    Friend Sub New(certificateData As Byte(), clientCertificate As X509Certificate2)
 
-        Me.Signer = New CertificateSigner2(__clientCertificate)
-        Me.DataChannel = New Decoder(__certificateData)
-        Me.CertificateData = __certificateData
+        Me.Signer = New CertificateSigner2(clientCertificate)
+        Me.DataChannel = New Decoder(certificateData)
+        Me.CertificateData = certificateData
 
     End Sub
 
@@ -36,7 +36,7 @@ Friend NotInheritable Class CipherPipeline
     ''' Returns Nothing when decryption or signing fails, with the failure left in the ByRef
     ''' argument. Otherwise it returns the signature, "¶", then the plaintext.
     ''' </summary>
-    Friend Function Decrypt(__blockStmStringHwidData As String, ByRef __cryptographicException As LicenseException) As _
+    Friend Function Decrypt(text As String, ByRef failure As LicenseException) As _
         String
 
         If Me.DataChannel Is Nothing Then
@@ -45,26 +45,26 @@ Friend NotInheritable Class CipherPipeline
 
         Else
 
-            Dim __blockStmText As String = Me.DataChannel.__n0fbbf9ce2e4cea9928a2e2c2(__blockStmStringHwidData,
-                                                                                      __cryptographicException)
+            Dim plainText As String = Me.DataChannel.__n0fbbf9ce2e4cea9928a2e2c2(text,
+                                                                                 failure)
 
-            If __blockStmText Is Nothing Then
+            If plainText Is Nothing Then
 
                 Return Nothing
 
             Else
 
                 ' The signature covers the stored certificate bytes, not the decrypted text.
-                Dim __blockStmSignature As String = Me.Signer.bea(Me.CertificateData,
-                                                                  __cryptographicException)
+                Dim signature As String = Me.Signer.bea(Me.CertificateData,
+                                                        failure)
 
-                If __blockStmSignature Is Nothing Then
+                If signature Is Nothing Then
 
                     Return Nothing
 
                 Else
 
-                    Return StringHelpers.JoinWithSeparator("¶"c, __blockStmSignature, __blockStmText)
+                    Return StringHelpers.JoinWithSeparator("¶"c, signature, plainText)
 
                 End If
 
@@ -78,11 +78,11 @@ Friend NotInheritable Class CipherPipeline
 
     Private DisposedValue As Boolean
 
-    Protected Sub Dispose2(__disposing As Boolean)
+    Protected Sub Dispose(disposing As Boolean)
 
         If Not DisposedValue Then
 
-            If __disposing Then
+            If disposing Then
 
                 Me.Signer.Dispose()
                 Me.DataChannel.Dispose()
@@ -98,7 +98,7 @@ Friend NotInheritable Class CipherPipeline
 
     Public Sub Dispose() Implements IDisposable.Dispose
 
-        Dispose2(True)
+        Dispose(True)
 
     End Sub
 

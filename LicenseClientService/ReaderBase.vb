@@ -17,7 +17,7 @@ Friend MustInherit Class ReaderBase
     Protected _errorReporter As Action(Of String)
     Private m_Disposed As Boolean
 
-    Protected MustOverride Function __n7febeead3cda104e124608a4(ByVal certificate As CertificateRecord, ByVal stream As Stream, ByVal options As ConnectionOptions) As Channel
+    Protected MustOverride Function CreateChannel(ByVal certificate As CertificateRecord, ByVal stream As Stream, ByVal options As ConnectionOptions) As Channel
 
     ''' <summary>
     ''' The channel factory is overridable and runs inside this base constructor, before the
@@ -27,7 +27,7 @@ Friend MustInherit Class ReaderBase
         MyBase.New(name, data)
         Try
             Me._errorReporter = errorReporter
-            Me._reader = Me.__n7febeead3cda104e124608a4(bcu, stream, bcs)
+            Me._reader = Me.CreateChannel(bcu, stream, bcs)
             ' The base stops holding the certificate once the channel has been created.
             bcu = Nothing
         Catch ex As LicenseException
@@ -84,7 +84,7 @@ Friend MustInherit Class ReaderBase
     ''' The channel is disposed at most once, and only when disposing is True. The flag is set
     ''' either way, so later calls do nothing.
     ''' </summary>
-    Protected Overridable Sub __n7febeead3cda104e124608a4(ByVal disposing As Boolean)
+    Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not Me.m_Disposed Then
             If disposing Then
                 Me._reader.Dispose()
@@ -94,6 +94,6 @@ Friend MustInherit Class ReaderBase
     End Sub
 
     Friend Sub Dispose() Implements IDisposable.Dispose
-        Me.__n7febeead3cda104e124608a4(True)
+        Me.Dispose(True)
     End Sub
 End Class
