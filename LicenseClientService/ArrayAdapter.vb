@@ -6,9 +6,9 @@ Friend NotInheritable Class ArrayAdapter(Of T0, T1 As Cell)
 
 #Region " Constructors "
 
-    Friend Sub New(__client As ItemCollection(Of T0, T1))
+    Friend Sub New(source As ItemCollection(Of T0, T1))
 
-        Me.Source = __client
+        Me.Source = source
 
     End Sub
 

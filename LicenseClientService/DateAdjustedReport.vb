@@ -29,7 +29,7 @@ Friend NotInheritable Class DateAdjustedReport
     ''' Section names and the keys each section collects. The override below finds sections by these
     ''' same names, so a rename must be made in both places.
     ''' </summary>
-    Protected Overrides Function __n659bc410ffeb84c312665f09() As List(Of ReportSection)
+    Protected Overrides Function GetSections() As List(Of ReportSection)
         Return New List(Of ReportSection) From {
             New ReportSection(StringTable.axx(1223393133), New List(Of String) From {StringTable.axx(1223370535), StringTable.axx(1223412680), StringTable.axx(1223412697)}),
             New ReportSection(StringTable.axx(1223392966), New List(Of String) From {StringTable.axx(1223370334), StringTable.axx(1223370284), StringTable.axx(1223370272), StringTable.axx(1223412651)}),
@@ -46,8 +46,8 @@ Friend NotInheritable Class DateAdjustedReport
     ''' Enabled: reformats the date in one format and drops a key from every row of another section.
     ''' Disabled: only reformats the date, in a different format.
     ''' </summary>
-    Friend Overrides Function __n659bc410ffeb84c312665f09(ByVal values As Dictionary(Of String, String)) As List(Of ReportSection)
-        Dim sections As List(Of ReportSection) = MyBase.__n659bc410ffeb84c312665f09(values)
+    Friend Overrides Function GetSections(ByVal values As Dictionary(Of String, String)) As List(Of ReportSection)
+        Dim sections As List(Of ReportSection) = MyBase.GetSections(values)
         Dim parsedDate As Date
         Dim removeSection As ReportSection
         If Me.GetEnabled() Then

@@ -23,11 +23,11 @@ Friend NotInheritable Class ItemFactory
 
     End Function
 
-    Protected Overrides Sub WriteHeader(__signalClient As Item, __commands As Cell())
+    Protected Overrides Sub WriteHeader(item As Item, cells As Cell())
 
     End Sub
 
-    Protected Overrides Sub __n9060aab1ce121ed21acba86c(__signalClient As Item, __commands As Cell())
+    Protected Overrides Sub __n9060aab1ce121ed21acba86c(item As Item, cells As Cell())
 
     End Sub
 #End Region
