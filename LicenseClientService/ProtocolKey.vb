@@ -52,9 +52,9 @@ Partial Public NotInheritable Class ProtocolKey
 
 #Region " Public Functions "
 
-    Public Overloads Function Equals(__other As ProtocolKey) As Boolean Implements IEquatable(Of ProtocolKey).Equals
+    Public Overloads Function Equals(other As ProtocolKey) As Boolean Implements IEquatable(Of ProtocolKey).Equals
 
-        If __other Is Nothing Then
+        If other Is Nothing Then
 
             Return False
 
@@ -62,31 +62,31 @@ Partial Public NotInheritable Class ProtocolKey
 
             ' Under Option Compare Text, blm is compared without regard to case. A plain And
             ' compares all three members.
-            Return Me.blm = __other.blm _
-               And Me.cdw = __other.cdw _
-               And Me.cdx = __other.cdx
+            Return Me.blm = other.blm _
+               And Me.cdw = other.cdw _
+               And Me.cdx = other.cdx
 
         End If
 
     End Function
 
-    Public Overrides Function Equals(__obj As Object) As Boolean
+    Public Overrides Function Equals(obj As Object) As Boolean
 
-        If __obj Is Nothing Then
+        If obj Is Nothing Then
 
             Return False
 
         Else
 
-            Dim __rpc As ProtocolKey = TryCast(__obj, ProtocolKey)
+            Dim key As ProtocolKey = TryCast(obj, ProtocolKey)
 
-            If __rpc Is Nothing Then
+            If key Is Nothing Then
 
                 Return False
 
             Else
 
-                Return Me.Equals(__rpc)
+                Return Me.Equals(key)
 
             End If
 

@@ -7,10 +7,10 @@ Friend NotInheritable Class SymmetricEncryptor
 
 #Region " Constructors "
 
-    Friend Sub New(__asymmetricAlgorithm As SymmetricAlgorithm, __cryptoServiceProvider As KeyProvider)
+    Friend Sub New(algorithm As SymmetricAlgorithm, keyProvider As KeyProvider)
 
-        Me.Algorithm = __asymmetricAlgorithm
-        Me.Keys = __cryptoServiceProvider
+        Me.Algorithm = algorithm
+        Me.Keys = keyProvider
 
     End Sub
 
@@ -23,58 +23,58 @@ Friend NotInheritable Class SymmetricEncryptor
     ''' the key provider. The cipher bytes then go through ConfigProvider.yg. Returns Nothing on
     ''' failure, with the error in the ByRef argument.
     ''' </summary>
-    Friend Function EncryptText(__blockStmStringHwidData As String, ByRef __cryptographicException As LicenseException) As _
+    Friend Function EncryptText(text As String, ByRef failure As LicenseException) As _
         String
 
-        Dim __blockStmByteArray As Byte() =
+        Dim cipherBytes As Byte() =
                 Me.EncryptBytes(StringHelpers.JoinWithSeparator(Me.Keys.__ne73b6949d818644b88dd9a52(),
-                                                                Me.Keys.__ne73b6949d818644b88dd9a52(__blockStmStringHwidData),
-                                                                __blockStmStringHwidData), __cryptographicException)
+                                                                Me.Keys.__ne73b6949d818644b88dd9a52(text),
+                                                                text), failure)
 
-        If __blockStmByteArray Is Nothing Then
+        If cipherBytes Is Nothing Then
 
             Return Nothing
 
         Else
 
-            Return ConfigProvider.yg(__blockStmByteArray)
+            Return ConfigProvider.yg(cipherBytes)
 
         End If
 
     End Function
 
-    Friend Function EncryptBytes(__blockStmStringHwidData As String, ByRef __cryptographicException As LicenseException) As Byte()
+    Friend Function EncryptBytes(text As String, ByRef failure As LicenseException) As Byte()
 
         Try
 
-            Using __memoryStream As New MemoryStream
+            Using memoryStream As New MemoryStream
 
-                Using __cryptoStream As New CryptoStream(__memoryStream, Me.Algorithm.CreateEncryptor,
-                                                         CryptoStreamMode.Write)
+                Using cryptoStream As New CryptoStream(memoryStream, Me.Algorithm.CreateEncryptor,
+                                                       CryptoStreamMode.Write)
 
-                    Dim __blockStmByteArray As Byte() = ConfigProvider.yf(__blockStmStringHwidData)
+                    Dim plainBytes As Byte() = ConfigProvider.yf(text)
 
-                    __cryptoStream.Write(__blockStmByteArray, 0, __blockStmByteArray.Length)
+                    cryptoStream.Write(plainBytes, 0, plainBytes.Length)
                     ' Writes the final padded block. ToArray runs after the CryptoStream has
                     ' closed the MemoryStream, which MemoryStream still allows.
-                    __cryptoStream.FlushFinalBlock()
+                    cryptoStream.FlushFinalBlock()
 
                 End Using
 
-                Return __memoryStream.ToArray
+                Return memoryStream.ToArray
 
             End Using
 
-        Catch __ex As CryptographicException
+        Catch ex As CryptographicException
 
             ' Failures are never thrown. CryptographicException becomes CryptoFailure, and
             ' anything else becomes a general LicenseException.
-            __cryptographicException = New CryptoFailure(StringTable.axx(1223382906), __ex)
+            failure = New CryptoFailure(StringTable.axx(1223382906), ex)
             Return Nothing
 
-        Catch __ex As Exception
+        Catch ex As Exception
 
-            __cryptographicException = New LicenseException(StringTable.axx(1223382869), __ex)
+            failure = New LicenseException(StringTable.axx(1223382869), ex)
             Return Nothing
 
         End Try
