@@ -7,18 +7,18 @@ Friend NotInheritable Class TextEntry
     Friend Sub New()
     End Sub
 
-    Friend Overrides Function Text() As String
+    Friend Overrides Function ToText() As String
         Return Me.Value
     End Function
     ''' <summary>
     ''' Value is never written here. Both branches emit a literal ¶ character, with or without the
     ''' label.
     ''' </summary>
-    Friend Overrides Sub AppendTo(ByRef _Text As System.Text.StringBuilder, ByVal newLine As String)
+    Friend Overrides Sub AppendText(ByRef sb As System.Text.StringBuilder, ByVal indent As String)
         If Not Me.Label Is Nothing Then
-            _Text.AppendLine(String.Format("{0}: attribute({1}=^{2}^)", newLine, Me.Label, "¶"c))
+            sb.AppendLine(String.Format("{0}: attribute({1}=^{2}^)", indent, Me.Label, "¶"c))
         Else
-            _Text.AppendLine(String.Format("{0}: attribute()={1}", newLine, "¶"c))
+            sb.AppendLine(String.Format("{0}: attribute()={1}", indent, "¶"c))
         End If
     End Sub
 End Class
