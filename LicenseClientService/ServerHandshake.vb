@@ -19,18 +19,18 @@ Friend NotInheritable Class ServerHandshake
     End Sub
 
     Protected Overrides Function ReadResponse(ByVal ssl_stream As SslStream) As Byte()
-        Dim tmp_b_key() As Byte
+        Dim key() As Byte
         Try
-            tmp_b_key = Options.GenerateKey(32)
+            key = Options.GenerateKey(32)
 
             ' leaveOpen True keeps ssl_stream usable after the writer is disposed. The key goes
             ' out as one UTF-16 text line.
             Using sw As New IO.StreamWriter(ssl_stream, System.Text.Encoding.Unicode, 255, True)
-                sw.WriteLine(ConfigProvider.Transcode(tmp_b_key))
+                sw.WriteLine(ConfigProvider.Transcode(key))
                 sw.Flush()
             End Using
 
-            Return tmp_b_key
+            Return key
         Catch ex As Exception
             ' Every failure here surfaces as this exception, with the cause kept as inner
             ' exception.

@@ -120,8 +120,7 @@ Friend NotInheritable Class SessionHost
                 ' If the token is no longer present, an error goes back in place of the product
                 ' string.
                 If _activeTokens.Remove(nvClientToken.Name) Then
-                    Dim newResponse As New ResponseMessage(requestedProductString, state)
-                    Return newResponse
+                    Return New ResponseMessage(requestedProductString, state)
                 Else
                     resultEx = New System.Exception(StringTable.Get(1223413497))
                     Return Nothing
@@ -146,8 +145,7 @@ Friend NotInheritable Class SessionHost
                 ' result returns Nothing, with resultEx left as GetResult set it.
                 Dim sessionResult As String = msgProtections.GetResult(New Session.TokenLookup(AddressOf TryGetNotConnectedToken), New Session.ProductLookup(AddressOf _networkRentals.GetCachedProduct), nv.Tail, resultEx)
                 If sessionResult IsNot Nothing Then
-                    Dim newResponse As New ResponseMessage(sessionResult, state)
-                    Return newResponse
+                    Return New ResponseMessage(sessionResult, state)
                 Else
                     Return Nothing
                 End If
@@ -163,7 +161,7 @@ Friend NotInheritable Class SessionHost
     ''' True only when no session is open.
     ''' </summary>
     Friend Function IsEmpty() As Boolean
-        Return If(_activeTokens.Count = 0, True, False)
+        Return _activeTokens.Count = 0
     End Function
 #End Region
 
