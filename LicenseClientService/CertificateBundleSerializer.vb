@@ -13,7 +13,7 @@ Friend NotInheritable Class CertificateBundleSerializer
     ''' Slot 0 holds the encoded groups. Slot 1 holds the certificate in Cert form, which exports
     ''' the public certificate only.
     ''' </summary>
-    Protected Overrides Sub SerializeParts(value As CertificateBundle, ByRef parts As Cell())
+    Protected Overrides Sub WriteFields(value As CertificateBundle, ByRef parts As Cell())
         parts(0) = _groupEncoder.Encode(value.Groups.ToArray())
         parts(1) = CellConverter.ToCell(value.Certificate.Export(X509ContentType.Cert))
     End Sub

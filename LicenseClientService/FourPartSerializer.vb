@@ -15,18 +15,18 @@ Friend NotInheritable Class FourPartSerializer
     End Function
 
     Friend Function Deserialize(parts As Cell()) As LicenseKeyParts
-        Return DeserializeParts(parts)
+        Return ReadFields(parts)
     End Function
 
     Friend Sub Serialize(value As LicenseKeyParts, ByRef parts As Cell())
-        SerializeParts(value, parts)
+        WriteFields(value, parts)
     End Sub
 
     ''' <summary>
     ''' parts needs at least four slots. Part1 through Part4 go to indexes 0 to 3 in that fixed
     ''' order.
     ''' </summary>
-    Protected Overrides Sub SerializeParts(value As LicenseKeyParts, ByRef parts As Cell())
+    Protected Overrides Sub WriteFields(value As LicenseKeyParts, ByRef parts As Cell())
         parts(0) = CellConverter.ToCell(value.Part1.ToBytes())
         parts(1) = CellConverter.ToCell(value.Part2.ToBytes())
         parts(2) = CellConverter.ToCell(value.Part3.ToBytes())

@@ -8,7 +8,7 @@ Friend NotInheritable Class ItemNameSerializer
         MyBase.New(2)
     End Sub
 
-    Protected Overrides Sub FillFields(ByVal entry As Tuple(Of RecordKey, String), ByRef fields As Cell())
+    Protected Overrides Sub WriteFields(ByVal entry As Tuple(Of RecordKey, String), ByRef fields As Cell())
         fields(0) = key_encoder.Encode(entry.Item1)
         fields(1) = CellConverter.FromValue(entry.Item2)
     End Sub

@@ -18,7 +18,7 @@ Friend NotInheritable Class KeyRecordSerializer
     End Function
 
     Friend Function Deserialize(ByVal args As Cell()) As mh
-        Return __nc68d2900950309d0bea9db47(args)
+        Return ReadFields(args)
     End Function
 
     Friend Sub Serialize(ByVal args As mh, ByRef retvals As Cell())

@@ -7,7 +7,7 @@ Friend NotInheritable Class MessageSerializer
     End Sub
 
     ''' <summary>
-    ''' The indices must match the ones used in FillFields, so changing one side requires changing
+    ''' The indices must match the ones used in WriteFields, so changing one side requires changing
     ''' the other.
     ''' </summary>
     Protected Overrides Function ReadFields(ByVal fields As Cell()) As Item2
@@ -17,7 +17,7 @@ Friend NotInheritable Class MessageSerializer
         Return New Item2(value, pair, records)
     End Function
 
-    Protected Overrides Sub FillFields(ByVal message As Item2, ByRef fields As Cell())
+    Protected Overrides Sub WriteFields(ByVal message As Item2, ByRef fields As Cell())
         FieldCodec.Write(0, message.GetPair(), fields)
         FieldCodec.Write(2, message.GetValue(), fields)
         FieldCodec.Write(14, message.GetRecords(), fields)

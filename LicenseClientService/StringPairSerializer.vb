@@ -5,7 +5,7 @@ Friend NotInheritable Class StringPairSerializer
         MyBase.New(2)
     End Sub
 
-    Protected Overrides Sub FillFields(ByVal pair As Tuple(Of String, String), ByRef fields As Cell())
+    Protected Overrides Sub WriteFields(ByVal pair As Tuple(Of String, String), ByRef fields As Cell())
         fields(0) = CellConverter.FromValue(pair.Item1)
         fields(1) = CellConverter.FromValue(pair.Item2)
     End Sub
