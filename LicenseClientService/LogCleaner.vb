@@ -1,4 +1,4 @@
-Imports DalleZaLogger
+Imports TuTLogger
 
 ''' <summary>
 ''' Deletes older log files on a schedule, keeping the newest afh.bxu of them.
