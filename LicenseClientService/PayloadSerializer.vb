@@ -1,4 +1,4 @@
-Friend NotInheritable Class MxSerializer
+Friend NotInheritable Class PayloadSerializer
     Inherits SerializerBase(Of Payload)
 
     Friend Sub New()
