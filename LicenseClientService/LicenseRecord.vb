@@ -4,8 +4,8 @@
 ''' </summary>
 Friend Class LicenseRecord
     Private _payload As Byte()
-    Private _header As MachineKind
-    Private _options As HardwareKind
+    Private _machineKind As MachineKind
+    Private _hardwareKind As HardwareKind
     Private _length As Integer
     Private _identifier As Guid
     Private _label As String
@@ -18,10 +18,10 @@ Friend Class LicenseRecord
     ''' <summary>
     ''' Nothing is validated. Null payload or label and a start after the end are stored as given.
     ''' </summary>
-    Friend Sub New(payload As Byte(), header As MachineKind, options As HardwareKind, length As Integer, identifier As Guid, label As String, majorVersion As Integer, minorVersion As Integer, revision As Integer, startTime As DateTime, endTime As DateTime)
+    Friend Sub New(payload As Byte(), machineKind As MachineKind, hardwareKind As HardwareKind, length As Integer, identifier As Guid, label As String, majorVersion As Integer, minorVersion As Integer, revision As Integer, startTime As DateTime, endTime As DateTime)
         _payload = payload
-        _header = header
-        _options = options
+        _machineKind = machineKind
+        _hardwareKind = hardwareKind
         _length = length
         _identifier = identifier
         _label = label
@@ -39,12 +39,12 @@ Friend Class LicenseRecord
         Return _payload
     End Function
 
-    Friend Function GetHeader() As MachineKind
-        Return _header
+    Friend Function GetMachineKind() As MachineKind
+        Return _machineKind
     End Function
 
-    Friend Function GetOptions() As HardwareKind
-        Return _options
+    Friend Function GetHardwareKind() As HardwareKind
+        Return _hardwareKind
     End Function
 
     Friend Function GetLength() As Integer
