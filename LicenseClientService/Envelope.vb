@@ -4,10 +4,10 @@
 Friend NotInheritable Class Envelope(Of T0)
     Inherits Payload
 
-    Friend Payload2 As T0
+    Friend Value As T0
 
     Friend Sub New()
-        Payload2 = Nothing
+        Value = Nothing
     End Sub
 
     ''' <summary>
@@ -24,13 +24,13 @@ Friend NotInheritable Class Envelope(Of T0)
         State = source.State
         Code = source.Code
         Text = source.Text
-        Payload2 = value
+        Me.Value = value
     End Sub
 
     Friend Sub AppendTo(ByRef sb As System.Text.StringBuilder)
         AppendFields(sb)
         sb.Append(StringTable.Get(1223392415))
         ' CObj makes Append call ToString on the value, and a Nothing value appends nothing.
-        sb.Append(CObj(Payload2))
+        sb.Append(CObj(Value))
     End Sub
 End Class

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Writes an envelope as a single cell at offset axc, holding Payload2 as converted by Selector.
+''' Writes an envelope as a single cell at offset axc, holding Value as converted by Selector.
 ''' </summary>
 Friend NotInheritable Class ItemSerializer(Of T0)
     Inherits SerializerBase(Of Envelope(Of T0))
@@ -17,6 +17,6 @@ Friend NotInheritable Class ItemSerializer(Of T0)
     End Function
 
     Protected Overrides Sub WriteValues(ByVal args As Envelope(Of T0), ByVal retvals As Cell())
-        retvals(axc + 0) = Selector.Encode(args.Payload2)
+        retvals(axc + 0) = Selector.Encode(args.Value)
     End Sub
 End Class

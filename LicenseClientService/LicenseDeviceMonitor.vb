@@ -476,13 +476,13 @@ Friend NotInheritable Class LicenseDeviceMonitor
             Dim op As Envelope(Of String)
             op = _connection.Send(tup.Item1, tup.Item2, tup.Item3)
             If op.IsSuccess = True Then
-                If op.Payload2 Is Nothing = False Then
+                If op.Value Is Nothing = False Then
                     Dim status As ProtocolConstants.HaspStatus
                     ' Each dongle starts at StatusOk. In VB a Dim inside a loop keeps its value
                     ' between iterations, so without this line the status left by the previous
                     ' dongle would be carried over.
                     status = ProtocolConstants.HaspStatus.StatusOk
-                    Call HaspAccess.ApplyUpdate(op.Payload2, status)
+                    Call HaspAccess.ApplyUpdate(op.Value, status)
                     If CInt(status) = 0 Then
                         _logger.Log(Level.Info, Target.Direkt, 5, Nothing, StringTable.GetText(1223362670), String.Format(StringTable.GetText(1223363040), tup.Item1), String.Empty, String.Empty)
                         securedHasp = True
