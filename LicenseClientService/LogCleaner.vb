@@ -1,4 +1,4 @@
-Imports TuTLogger
+Imports DalleZaLogger
 
 ''' <summary>
 ''' Deletes older log files on a schedule, keeping the newest afh.bxu of them.
